@@ -628,12 +628,6 @@ Partial Public Class SomeNativeCalls
 
 
 
-    Public Enum TMouseWheelState As Integer
-        scrollUp
-        scrollDown
-        none
-    End Enum
-
     Public Class TWeaponsCfg
         Public name As String
         Public sModel As String
@@ -644,6 +638,22 @@ Partial Public Class SomeNativeCalls
         Public PTFXShell As String
         Public bOk As Boolean
         Public gunDimension As Vector3
+
+        ''' <summary>
+        ''' bOk stays False when the model name cannot be resolved to a model with dimensions.
+        ''' </summary>
+        Public Sub New(ByVal modelName As String, ByVal timeBetweenShots As Double, ByVal animGroup As String)
+            sModel = modelName
+            timeShots = timeBetweenShots
+            animSet = animGroup
+            Try
+                mModel = New Model(modelName)
+                gunDimension = mModel.GetDimensions()
+                bOk = True
+            Catch
+                bOk = False
+            End Try
+        End Sub
     End Class
 
 End Class

@@ -552,4 +552,74 @@ Partial Public Class SomeNativeCalls
         End If
     End Function
 
+    ''' <summary>
+    ''' The ini is named after the assembly less its last four characters: "TRace.net" gives
+    ''' ".\Scripts\TRace.ini".
+    ''' </summary>
+    Public Shared Sub getMainIniFile()
+        scriptName = IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().GetName().Name)
+        Dim sFileIni As String = scriptName
+        sFileIni = sFileIni.Substring(0, sFileIni.Length - 4) & ".ini"
+        sMainIniFile = ".\Scripts\" & sFileIni
+    End Sub
+
+    ''' <summary>
+    ''' Only Z is replaced by the ground height under pos. On error pos comes back unchanged unless
+    ''' bThrowException is set.
+    ''' </summary>
+    Public Shared Function getGroundPos(pos As Vector3, Optional bThrowException As Boolean = False) As Vector3
+        Try
+            GTA.Native.Function.Call("GET_GROUND_Z_FOR_3D_COORD", pos.X, pos.Y, pos.Z, groundPointer)
+            Return New Vector3(pos.X, pos.Y, CSng(groundPointer.Value))
+        Catch ex As Exception
+            getGroundPos = pos
+            If bThrowException Then
+                Throw New Exception("Error detecting ground pos: " & ex.Message)
+            End If
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Gives heading_1 - heading_2 wrapped into -180..180 for inputs in 0..360. 350 and 10 give
+    ''' -20; 10 and 350 give 20.
+    ''' </summary>
+    Public Shared Function headingDiff(heading_1 As Double, heading_2 As Double) As Double
+        If heading_1 > 180 Then heading_1 -= 360
+        If heading_2 > 180 Then heading_2 -= 360
+
+        Dim diff As Double = heading_1 - heading_2
+        If diff < -180 Then
+            diff = 360 + diff
+        ElseIf diff > 180 Then
+            diff = 360 - diff
+            If diff > 0 Then diff *= -1
+        End If
+
+        Return diff
+    End Function
+
+    Public Function getScriptName() As String
+        Return scriptName
+    End Function
+
+    Public Function getWidthCoef() As Double
+        Return width_Coef
+    End Function
+
+    Public Function getHeightCoef() As Double
+        Return height_Coef
+    End Function
+
+    ''' <summary>
+    ''' obj is late-bound, so any entity with NoLongerNeeded works. The caller's variable is
+    ''' cleared even when that call fails.
+    ''' </summary>
+    Public Sub NoLongerNeededSafely(ByRef obj As Object)
+        Try
+            obj.NoLongerNeeded()
+        Catch ex As Exception
+        End Try
+        obj = Nothing
+    End Sub
+
 End Class
