@@ -52,9 +52,9 @@ Public Class CustomIniFile
         End If
         ' Tries the current culture, then dots turned into commas, then commas turned into dots,
         ' so "1.5" and "1,5" both parse. Unparsable text gives the default.
-        If Not Double.TryParse(sValue, dValue) Then
+        If Not Double.TryParse(sValue, Globalization.NumberStyles.Float, Nothing, dValue) Then
             sValue = sValue.Replace(".", ",")
-            If Not Double.TryParse(sValue, dValue) Then
+            If Not Double.TryParse(sValue, Globalization.NumberStyles.Float, Nothing, dValue) Then
                 sValue = sValue.Replace(",", ".")
                 If Not Double.TryParse(sValue, dValue) Then
                     dValue = dDefault

@@ -42,9 +42,9 @@ Public Class CustomIniFile
         End If
         ' Tries the current culture first, then with dots turned to commas, then with commas
         ' turned back to dots, and falls back to dDefault.
-        If Not Double.TryParse(OutS, out) Then
+        If Not Double.TryParse(OutS, Globalization.NumberStyles.Float, Nothing, out) Then
             OutS = OutS.Replace(".", ",")
-            If Not Double.TryParse(OutS, out) Then
+            If Not Double.TryParse(OutS, Globalization.NumberStyles.Float, Nothing, out) Then
                 OutS = OutS.Replace(",", ".")
                 If Not Double.TryParse(OutS, out) Then
                     out = dDefault
