@@ -784,6 +784,7 @@ Partial Public Class SomeNativeCalls
             ' StreamWriter, which overwrites that file instead of appending.
             If sLogFile <> lastLogFile Then
                 tmpLogFile = New StreamWriter(sLogFile)
+                tmpLogFile.AutoFlush = True
                 lastLogFile = sLogFile
             End If
             If tmpLogFile IsNot Nothing Then

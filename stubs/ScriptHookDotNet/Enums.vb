@@ -1,10 +1,10 @@
 ' Stand-in for the script hook's enumerations, with the members the parts name.
 Namespace GTA
     Public Enum GameKey
-        MoveForward
-        MoveBackward
-        MoveLeft
-        MoveRight
+        MoveForward = 1090 ' the game's numbers: part 2's isGameKeyDown compares them as 1090 to 1093
+        MoveBackward = 1091
+        MoveLeft = 1092
+        MoveRight = 1093
         Sprint
         Crouch
         Aim
@@ -211,7 +211,6 @@ Namespace GTA
         TaxiYellow2 = 113
         TempleCurtainPurple = 114
         TitaniumFrostPoly = 115
-        ToString = 116
         TorchRed = 117
         TorinoRedPearl = 118
         TurismoRed = 119
