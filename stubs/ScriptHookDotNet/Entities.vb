@@ -143,6 +143,8 @@ Namespace GTA
         Public Function isTouching(e As Entity) As Boolean
             Return e IsNot Nothing AndAlso Position.DistanceTo(e.Position) < 2
         End Function
+        ''' <summary>A collision recorded since SET_OBJECT_RECORDS_COLLISIONS last turned recording off.</summary>
+        Public HasCollided As Boolean
     End Class
 
     Public Class Ped

@@ -248,6 +248,10 @@ Namespace GTA
                     ShowMessage(CStr(v(0)), CInt(v(1)))
                 Case "PRINT_WITH_NUMBER_BIG", "PRINT_WITH_NUMBER_NOW"
                     ShowMessage(CStr(v(1)), CInt(v(2)))
+                Case "HAS_OBJECT_COLLIDED_WITH_ANYTHING"
+                    Return DirectCast(v(0), Entity).HasCollided
+                Case "SET_OBJECT_RECORDS_COLLISIONS"
+                    If Not CBool(v(1)) Then DirectCast(v(0), Entity).HasCollided = False
             End Select
             Return Nothing
         End Function
