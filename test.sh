@@ -11,6 +11,7 @@ if [ -z "${DISPLAY:-}" ] && command -v Xvfb >/dev/null; then
   Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 &
   xvfb=$!
   export DISPLAY=:99
+  for i in $(seq 50); do [ -e /tmp/.X11-unix/X99 ] && break; sleep 0.1; done
   trap 'kill $xvfb 2>/dev/null' EXIT
 fi
 passed=0; failed=0; status=0
