@@ -8,7 +8,7 @@ dotnet build TRace.slnx -nologo -v q || exit 1
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 if [ -z "${DISPLAY:-}" ] && command -v Xvfb >/dev/null; then
-  Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 &
+  Xvfb :99 -screen 0 1680x1050x24 >/dev/null 2>&1 &
   xvfb=$!
   export DISPLAY=:99
   trap 'kill $xvfb 2>/dev/null' EXIT

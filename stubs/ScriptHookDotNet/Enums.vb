@@ -211,7 +211,6 @@ Namespace GTA
         TaxiYellow2 = 113
         TempleCurtainPurple = 114
         TitaniumFrostPoly = 115
-        ToString = 116
         TorchRed = 117
         TorinoRedPearl = 118
         TurismoRed = 119

@@ -248,6 +248,15 @@ Namespace GTA
                     ShowMessage(CStr(v(0)), CInt(v(1)))
                 Case "PRINT_WITH_NUMBER_BIG", "PRINT_WITH_NUMBER_NOW"
                     ShowMessage(CStr(v(1)), CInt(v(2)))
+                Case "HAS_OBJECT_COLLIDED_WITH_ANYTHING"
+                    Dim o = DirectCast(v(0), Entity)
+                    Return Entities.Exists(Function(e) e IsNot o AndAlso e.Collision AndAlso e.Position.DistanceTo(o.Position) < 2)
+                Case "SET_CAR_COLLISION"
+                    DirectCast(v(0), Entity).Collision = CBool(v(1))
+                Case "ATTACH_OBJECT_TO_CAR", "ATTACH_CAR_TO_CAR", "ATTACH_PED_TO_CAR"
+                    DirectCast(v(0), Entity).AttachToVehicle(DirectCast(v(1), Vehicle), New Vector3(CSng(v(3)), CSng(v(4)), CSng(v(5))), Vector3.Zero)
+                Case "DETACH_OBJECT", "DETACH_CAR"
+                    DirectCast(v(0), Entity).Detach()
             End Select
             Return Nothing
         End Function
