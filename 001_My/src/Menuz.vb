@@ -196,6 +196,7 @@ Public Class Menuz
         Native.Function.Call("TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME", "SPcellphone")
         Native.Function.Call("TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME", "SPcellphoneMain")
         Native.Function.Call("TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME", "SPcellphoneNetwork")
+        shoudlRestorePhoneScripts = True
 
         If bResetIndexOnShow Then index = 0
 
