@@ -130,6 +130,7 @@ Public Class Rocket
         readyToLaunch = False
         launched = True
         timeOutCounter = 0
+        If OH Is Nothing = False Then OH.releaseObject(r, True, visibleWhenFlying)
         r.FreezePosition = False
         r.Detach()
         r.Visible = visibleWhenFlying
@@ -139,7 +140,7 @@ Public Class Rocket
         [Function].Call("SET_OBJECT_RECORDS_COLLISIONS", r, False)
 
         If PTFXFlight <> "" Then
-            PTFXFlight_ID = [Function].Call(Of Integer)("START_PTFX_ON_OBJ", PTFXFlight, r, 0, 0, PTFX_Y_Off, 0, 0, 0, PTFXFlight_Size)
+            PTFXFlight_ID = [Function].Call(Of Integer)("START_PTFX_ON_OBJ", PTFXFlight, r, 0, PTFX_Y_Off, 0, 0, 0, 0, PTFXFlight_Size)
         End If
 
         If flightSound <> "" Then
