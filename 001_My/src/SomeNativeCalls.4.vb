@@ -31,7 +31,7 @@ Partial Public Class SomeNativeCalls
         Public bulletsFXOffset As GTA.Vector3
 
         Public timeWaitShootAgain As Double = 0
-        Dim timeWait As DateTime = Now
+        Dim timeWait As DateTime = Date.MinValue
         Public recoilAmount As Double = 0
     End Class
 
@@ -355,7 +355,7 @@ Partial Public Class SomeNativeCalls
 
         Dim sb As New StringBuilder()
         For Each i As Byte In md5byte
-            sb.Append(String.Format("{0:X1}", i))
+            sb.Append(String.Format("{0:X2}", i))
         Next
 
         Return sb.ToString()
