@@ -31,7 +31,7 @@ Partial Public Class SomeNativeCalls
         Public bulletsFXOffset As GTA.Vector3
 
         Public timeWaitShootAgain As Double = 0
-        Dim timeWait As DateTime = Now
+        Dim timeWait As DateTime = Date.MinValue
         Public recoilAmount As Double = 0
     End Class
 
