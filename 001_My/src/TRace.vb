@@ -578,8 +578,8 @@ Public Class TRace
             SomeNativeCalls.debugMsg("Race in progress, cancel actual race to see the races menu (Hold " & hkCancelRace.ToString() & ").", 5000, True, True, "")
         Else
             If Not RE_editRace Is Nothing Then
-                RE_FinishRace()
                 RE_FinishTest()
+                RE_FinishRace()
             End If
             mEditRace.Hide()
             mRaceOptions.Hide()
@@ -591,7 +591,7 @@ Public Class TRace
         mEditRace.Hide()
         mRaceOptions.Hide()
         mCarsList.Hide()
-        mRaces.Show()
+        mRaces.Hide()
     End Sub
     Private Function checkRacesFolder() As Boolean
         If sRacesFolder = "" Then Return False
@@ -757,6 +757,7 @@ Public Class TRace
                     ' of the objects in races.
                     loadRaces()
                     .bNewRace = False
+                    .fileName = fileName
                     SomeNativeCalls.debugMsg("Race saved!", 5000, True, True, "")
                     timeWaitShowEditMsg = Now
                     SomeNativeCalls.playSoundFromPos("collisions_collisions_loud_click", RE_camEdit.Position, -1)
