@@ -10,6 +10,8 @@ Public MustInherit Class TestGame
     Implements IDisposable
 
     Protected ReadOnly gameFolder As String
+    ''' <summary>The part's main ini, named after its assembly less ".net".</summary>
+    Protected ReadOnly mainIni As String = "Scripts/" & GetType(SomeNativeCalls).Assembly.GetName().Name.Replace(".net", "") & ".ini"
     Private ReadOnly oldFolder As String = Environment.CurrentDirectory
 
     Protected Sub New()

@@ -23,7 +23,7 @@ Public Class SoundTests
     <Fact>
     Public Sub MciPlayer_Length_PlaySeekStop()
         Dim p As New SomeNativeCalls.BRIROVIASoundPlayer(Wav(1000), Unique())
-        Assert.Contains("bUseNaudio2=0", File.ReadAllText("Scripts/TRace.ini"))
+        Assert.Contains("bUseNaudio2=0", File.ReadAllText(mainIni))
         Assert.Equal(1000, p.getLength())
         Assert.Equal(1000, p.lenght)
         p.play()
@@ -97,7 +97,7 @@ Public Class SoundTests
         n.setVolume(0.5)
         n.play()
         Assert.Equal(0, n.getPosition())
-        File.WriteAllText("Scripts/TRace.ini", "[general]" & vbCrLf & "bUseNaudio2=1" & vbCrLf)
+        File.WriteAllText(mainIni, "[general]" & vbCrLf & "bUseNaudio2=1" & vbCrLf)
         Dim p As New SomeNativeCalls.BRIROVIASoundPlayer(f, Unique())
         Assert.Equal(1000, p.getLength())
         p.seek(250)

@@ -7,7 +7,7 @@ Public Class IniTests
     Public Sub GetString_WritesMissingDefault_ThenReadsStoredValue()
         Dim ini As New CustomIniFile()
         Assert.Equal("def", ini.settingsGetString("name", "general", "def"))
-        Assert.Contains("name=def", File.ReadAllText("Scripts/Part.ini"))
+        Assert.Contains("name=def", File.ReadAllText(mainIni))
         ini.WriteINI("name", "general", "stored")
         Assert.Equal("stored", ini.settingsGetString("name", "general", "def"))
     End Sub
