@@ -181,7 +181,7 @@ Namespace GTA
             End Get
             Set(value As Vector3)
                 Dim v = CurrentVehicle
-                If v IsNot Nothing Then v.Seats.Remove(v.SeatOf(Me))
+                If v IsNot Nothing Then v.Position = value : Return ' as the game does: the car it sits in moves
                 MyBase.Position = value
             End Set
         End Property

@@ -138,6 +138,8 @@ Namespace GTA
                     Return True
                 Case "IS_LOOK_INVERTED", "IS_CAR_IN_WATER"
                     Return False
+                Case "IS_VEH_DRIVEABLE"
+                    Return DirectCast(v(0), Vehicle).Exists() AndAlso DirectCast(v(0), Vehicle).Health > 0
                 Case "IS_USING_CONTROLLER"
                     Return UsingController
                 Case "IS_BUTTON_PRESSED"
