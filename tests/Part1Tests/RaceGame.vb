@@ -11,6 +11,8 @@ Public MustInherit Class RaceGame
     Private ReadOnly g As New GTA.Graphics
 
     Protected Sub New()
+        ' TRace keeps the race under way in a Shared field: each test starts with none, as a new game does.
+        GetType(TRace).GetField("RE_editRace", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         script = CType(Activator.CreateInstance(GetType(TRaceScript)), TRaceScript)
         Frame()
     End Sub
