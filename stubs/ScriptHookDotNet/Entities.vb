@@ -130,19 +130,6 @@ Namespace GTA
         Public Sub NoLongerNeeded()
             isRequiredForMission = False
         End Sub
-        Public ReadOnly Property isAlive As Boolean
-            Get
-                Return Exists() AndAlso Health > 0
-            End Get
-        End Property
-        Public ReadOnly Property isDead As Boolean
-            Get
-                Return Not isAlive
-            End Get
-        End Property
-        Public Function isTouching(e As Entity) As Boolean
-            Return e IsNot Nothing AndAlso Position.DistanceTo(e.Position) < 2
-        End Function
         ''' <summary>A collision recorded since SET_OBJECT_RECORDS_COLLISIONS last turned recording off.</summary>
         Public HasCollided As Boolean
     End Class
@@ -192,9 +179,6 @@ Namespace GTA
         End Function
         Public Function isSittingInVehicle(v As Vehicle) As Boolean
             Return v IsNot Nothing AndAlso CurrentVehicle = v
-        End Function
-        Public Function isInVehicle() As Boolean
-            Return CurrentVehicle IsNot Nothing
         End Function
         Public Sub WarpIntoVehicle(v As Vehicle, seat As VehicleSeat)
             Dim old = CurrentVehicle
@@ -286,8 +270,6 @@ Namespace GTA
         Public Display As BlipDisplay = BlipDisplay.ArrowAndMap
         Public Name As String
         Public Scale As Single = 1
-        Public ShowOnlyWhenNear As Boolean
-        Public RouteActive As Boolean
         Public Sub New(p As Vector3)
             Position = p
             StandIn.Blips.Add(Me)

@@ -109,9 +109,6 @@ Namespace GTA
         Public Shared Function GetAllObjects(m As Model) As [Object]()
             Return All(Of [Object])().FindAll(Function(o) o.Model = m).ToArray()
         End Function
-        Public Shared Function GetAllPeds() As Ped()
-            Return All(Of Ped)().ToArray()
-        End Function
         ''' <summary>The stand-in's streets and pavements lie everywhere on the ground.</summary>
         Public Shared Function GetNextPositionOnStreet(pos As Vector3) As Vector3
             Return pos.ToGround()

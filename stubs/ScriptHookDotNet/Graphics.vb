@@ -28,9 +28,6 @@ Namespace GTA
         Public Sub DrawText(text As String, x As Single, y As Single)
             StandIn.DrawText(text)
         End Sub
-        Public Sub DrawText(text As String, x As Single, y As Single, color As Color)
-            StandIn.DrawText(text)
-        End Sub
         Public Sub DrawText(text As String, x As Single, y As Single, color As Color, font As Font)
             StandIn.DrawText(text)
         End Sub
@@ -40,22 +37,13 @@ Namespace GTA
         Public Sub DrawText(text As String, rect As RectangleF, alignment As TextAlignment, color As Color, font As Font)
             StandIn.DrawText(text)
         End Sub
-        Public Sub DrawText(text As String, rect As RectangleF, alignment As TextAlignment, font As Font)
-            StandIn.DrawText(text)
-        End Sub
         Public Sub DrawRectangle(centerX As Single, centerY As Single, width As Single, height As Single, color As Color)
-            StandIn.RectanglesDrawn += 1
-        End Sub
-        Public Sub DrawRectangle(rect As RectangleF, color As Color)
             StandIn.RectanglesDrawn += 1
         End Sub
         Public Sub DrawSprite(texture As Texture, centerX As Single, centerY As Single, width As Single, height As Single, rotation As Single)
             StandIn.SpritesDrawn.Add(texture)
         End Sub
         Public Sub DrawSprite(texture As Texture, centerX As Single, centerY As Single, width As Single, height As Single, rotation As Single, color As Color)
-            StandIn.SpritesDrawn.Add(texture)
-        End Sub
-        Public Sub DrawSprite(texture As Texture, rect As RectangleF)
             StandIn.SpritesDrawn.Add(texture)
         End Sub
     End Class

@@ -56,23 +56,11 @@ Namespace GTA.Native
         Public Sub SetValue(v As Object)
             val = v
         End Sub
-        Public Shared Narrowing Operator CType(p As Pointer) As Integer
-            Return CInt(p.Value)
-        End Operator
-        Public Shared Narrowing Operator CType(p As Pointer) As Single
-            Return CSng(p.Value)
-        End Operator
         Public Shared Narrowing Operator CType(p As Pointer) As Blip
             Return TryCast(p.Value, Blip)
         End Operator
         Public Shared Narrowing Operator CType(p As Pointer) As Camera
             Return TryCast(p.Value, Camera)
-        End Operator
-        Public Shared Narrowing Operator CType(p As Pointer) As Model
-            Return New Model(CInt(p.Value))
-        End Operator
-        Public Shared Narrowing Operator CType(p As Pointer) As Vector3
-            Return CType(p.Value, Vector3)
         End Operator
     End Class
 

@@ -7,18 +7,6 @@ Namespace GTA
         Public Sub New(x As Single, y As Single)
             Me.X = x : Me.Y = y
         End Sub
-        Public Shared Operator +(a As Vector2, b As Vector2) As Vector2
-            Return New Vector2(a.X + b.X, a.Y + b.Y)
-        End Operator
-        Public Shared Operator -(a As Vector2, b As Vector2) As Vector2
-            Return New Vector2(a.X - b.X, a.Y - b.Y)
-        End Operator
-        Public Shared Operator *(a As Vector2, f As Single) As Vector2
-            Return New Vector2(a.X * f, a.Y * f)
-        End Operator
-        Public Function DistanceTo(v As Vector2) As Single
-            Return CSng(System.Math.Sqrt((X - v.X) ^ 2 + (Y - v.Y) ^ 2))
-        End Function
         Public Overrides Function ToString() As String
             Return "X:" & X & " Y:" & Y
         End Function
@@ -97,17 +85,8 @@ Namespace GTA
         Public Shared Operator -(a As Vector3, b As Vector3) As Vector3
             Return New Vector3(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
         End Operator
-        Public Shared Operator -(a As Vector3) As Vector3
-            Return New Vector3(-a.X, -a.Y, -a.Z)
-        End Operator
         Public Shared Operator *(a As Vector3, f As Single) As Vector3
             Return New Vector3(a.X * f, a.Y * f, a.Z * f)
-        End Operator
-        Public Shared Operator *(f As Single, a As Vector3) As Vector3
-            Return a * f
-        End Operator
-        Public Shared Operator /(a As Vector3, f As Single) As Vector3
-            Return New Vector3(a.X / f, a.Y / f, a.Z / f)
         End Operator
         Public Shared Operator =(a As Vector3, b As Vector3) As Boolean
             Return a.X = b.X AndAlso a.Y = b.Y AndAlso a.Z = b.Z
