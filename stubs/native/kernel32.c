@@ -104,7 +104,6 @@ static int parse(const struct line *l, const char **nb, const char **ne, const c
 /* Where a section and a key sit in the file (pointers into data, NULL when absent). */
 struct place {
     const char *sec;      /* start of the section's header line */
-    const char *sec_end;  /* start of the next section header, or end of file */
     const char *last;     /* end (after the line break) of the section's last non-blank line */
     struct line key;      /* the key's line, when key_found */
     int key_found;
@@ -120,17 +119,16 @@ static void locate(const char *data, size_t len, const char *app, const char *ke
     while (next_line(&p, end, &l)) {
         t = parse(&l, &nb, &ne, &vb, &ve);
         if (t == SECTION) {
-            if (in) { pl->sec_end = l.b; return; }
+            if (in) return;
             if (!pl->sec && same(nb, ne, app)) { in = 1; pl->sec = l.b; pl->last = l.next; }
             continue;
         }
         if (!in) continue;
         if (t != BLANK) pl->last = l.next;
-        if (t == KEY && key && !pl->key_found && same(nb, ne, key)) {
+        if (t == KEY && !pl->key_found && same(nb, ne, key)) {
             pl->key = l; pl->key_found = 1; pl->vb = vb; pl->ve = ve;
         }
     }
-    if (in) pl->sec_end = end;
 }
 
 static int copy_out(char *out, int size, const char *b, size_t n)
@@ -139,34 +137,6 @@ static int copy_out(char *out, int size, const char *b, size_t n)
     memcpy(out, b, n);
     out[n] = 0;
     return (int)n;
-}
-
-/* Section names (app == NULL) or the section's key names, each NUL-terminated, then a NUL. */
-static int list_names(const char *data, size_t len, const char *app, char *out, int size)
-{
-    const char *p = data, *end = data + len, *nb, *ne, *vb, *ve;
-    struct line l;
-    int pos = 0, in = 0, t;
-    size_t n;
-    if (size < 2) { if (size) out[0] = 0; return 0; }
-    while (next_line(&p, end, &l)) {
-        t = parse(&l, &nb, &ne, &vb, &ve);
-        if (t == SECTION) in = app && same(nb, ne, app);
-        if (app ? (t != KEY || !in) : t != SECTION) continue;
-        n = ne - nb;
-        if (pos + n + 2 > (size_t)size) {          /* does not fit: truncate, as Windows does */
-            n = size - 2 - pos;
-            memcpy(out + pos, nb, n);
-            out[size - 2] = out[size - 1] = 0;
-            return size - 2;
-        }
-        memcpy(out + pos, nb, n);
-        pos += n;
-        out[pos++] = 0;
-    }
-    out[pos] = 0;
-    if (!pos) out[1] = 0;
-    return pos;
 }
 
 int GetPrivateProfileStringA(const char *app, const char *key, const char *def,
@@ -183,12 +153,7 @@ int GetPrivateProfileStringA(const char *app, const char *key, const char *def,
         data = read_file(path, &len);
         free(path);
     }
-    if (!app || !key) {
-        r = list_names(data ? data : "", len, app, out, size);
-        free(data);
-        return r;
-    }
-    if (data) {
+    if (data && app && key) {
         locate(data, len, app, key, &pl);
         if (pl.key_found) {
             db = pl.vb; de = pl.ve;
@@ -219,7 +184,7 @@ int WritePrivateProfileStringA(const char *app, const char *key, const char *val
     struct place pl;
     FILE *f;
     int ok;
-    if (!app || !file) return 0;
+    if (!app || !key || !file) return 0;
     path = unix_path(file);
     data = read_file(path, &len);
     if (!data) data = calloc(1, 1);
@@ -233,11 +198,7 @@ int WritePrivateProfileStringA(const char *app, const char *key, const char *val
     text[0] = 0;
     cut_b = cut_e = data + len;                     /* by default: append at the end */
 
-    if (!key) {                                      /* delete the whole section */
-        if (pl.sec) { cut_b = pl.sec; cut_e = pl.sec_end; }
-    } else if (!value) {                             /* delete the key */
-        if (pl.key_found) { cut_b = pl.key.b; cut_e = pl.key.next; }
-    } else if (pl.key_found) {                       /* replace the key's line, keep its break */
+    if (pl.key_found) {                       /* replace the key's line, keep its break */
         cut_b = pl.key.b; cut_e = pl.key.e;
         sprintf(text, "%.*s=%.*s", (int)(ke - kb), kb, (int)(ve - vb), vb);
     } else {

@@ -4,14 +4,12 @@
  * under Mono on Linux. It stands for a sound device that plays silently: per alias it keeps the
  * file's length in milliseconds (from the WAV header: data bytes * 1000 / byte rate; 0 for
  * anything that is not a RIFF/WAVE file) and a position that advances with wall-clock time
- * while playing, is clamped to the length (playback stops at the end, or wraps with "repeat"),
- * freezes on pause and stop, and is set by seek.
+ * while playing, is clamped to the length (playback stops at the end), freezes on pause and
+ * stop, and is set by seek.
  *
  * Commands (verbs and keywords case-insensitive, as in MCI):
- *   open "file" [type mpegvideo|waveaudio|...] [alias A]   close A|all
- *   play A [from N] [to N] [repeat]   pause A   resume A   stop A
- *   seek A to start|end|N   set A time format milliseconds|ms
- *   status A length|position|mode|ready|time format
+ *   open "file" alias A   close A   play A   pause A   resume A   stop A
+ *   seek A to start|N   set A time format milliseconds   status A length|position
  * Returns 0 on success, an MCIERR_* code otherwise (e.g. 275 file not found, 289 alias
  * already open, 263 unknown alias).
  *
@@ -39,7 +37,7 @@
 enum { STOPPED, PLAYING, PAUSED };
 
 struct device {
-    int used, mode, repeat;
+    int used, mode;
     char alias[256];
     double length, pos, since; /* ms; since = clock when pos was last brought up to date */
 };
@@ -87,12 +85,8 @@ static void update(struct device *d)
     if (d->mode == PLAYING) {
         d->pos += t - d->since;
         if (d->pos >= d->length) {
-            if (d->repeat && d->length > 0) {
-                while (d->pos >= d->length) d->pos -= d->length;
-            } else {
-                d->pos = d->length;
-                d->mode = STOPPED;
-            }
+            d->pos = d->length;
+            d->mode = STOPPED;
         }
     }
     d->since = t;
@@ -159,10 +153,8 @@ static int command(char **w, int n, char *ret, unsigned len)
     if (!strcasecmp(w[0], "open")) {
         if (n < 2) return MCIERR_MISSING_PARAMETER;
         alias = w[1];
-        for (i = 2; i + 1 < n; i++) {
+        for (i = 2; i + 1 < n; i++)
             if (!strcasecmp(w[i], "alias")) alias = w[++i];
-            else if (!strcasecmp(w[i], "type")) i++;
-        }
         if (find(alias)) return MCIERR_DUPLICATE_ALIAS;
         for (d = devices; d < devices + 64 && d->used; d++) ;
         if (d == devices + 64 || strlen(alias) >= sizeof d->alias) return MCIERR_OUT_OF_MEMORY;
@@ -182,10 +174,6 @@ static int command(char **w, int n, char *ret, unsigned len)
     }
 
     if (n < 2) return MCIERR_MISSING_PARAMETER;
-    if (!strcasecmp(w[0], "close") && !strcasecmp(w[1], "all")) {
-        memset(devices, 0, sizeof devices);
-        return 0;
-    }
     d = find(w[1]);
     if (!d) return MCIERR_INVALID_DEVICE_NAME;
     update(d);
@@ -193,15 +181,6 @@ static int command(char **w, int n, char *ret, unsigned len)
     if (!strcasecmp(w[0], "close")) {
         d->used = 0;
     } else if (!strcasecmp(w[0], "play")) {
-        d->repeat = 0;
-        for (i = 2; i < n; i++) {
-            if (!strcasecmp(w[i], "repeat")) d->repeat = 1;
-            else if (!strcasecmp(w[i], "from") || !strcasecmp(w[i], "to")) {
-                if (i + 1 >= n) return MCIERR_MISSING_PARAMETER;
-                if (!number(w[++i], &v)) return MCIERR_BAD_INTEGER;
-                if (!strcasecmp(w[i - 1], "from")) d->pos = clamp(v, d->length);
-            }
-        }
         d->mode = PLAYING;
         update(d);                               /* at the end already: stops there */
     } else if (!strcasecmp(w[0], "pause")) {
@@ -213,22 +192,17 @@ static int command(char **w, int n, char *ret, unsigned len)
     } else if (!strcasecmp(w[0], "seek")) {
         if (n < 4 || strcasecmp(w[2], "to")) return MCIERR_MISSING_PARAMETER;
         if (!strcasecmp(w[3], "start")) v = 0;
-        else if (!strcasecmp(w[3], "end")) v = d->length;
         else if (!number(w[3], &v)) return MCIERR_BAD_INTEGER;
         d->pos = clamp(v, d->length);
         d->mode = STOPPED;
     } else if (!strcasecmp(w[0], "set")) {
         if (n >= 5 && !strcasecmp(w[2], "time") && !strcasecmp(w[3], "format")
-            && strcasecmp(w[4], "milliseconds") && strcasecmp(w[4], "ms"))
+            && strcasecmp(w[4], "milliseconds"))
             return MCIERR_BAD_TIME_FORMAT;     /* only milliseconds; other settings are ignored */
     } else if (!strcasecmp(w[0], "status")) {
         if (n < 3) return MCIERR_MISSING_PARAMETER;
         if (!strcasecmp(w[2], "length")) sprintf(buf, "%ld", (long)d->length);
         else if (!strcasecmp(w[2], "position")) sprintf(buf, "%ld", (long)d->pos);
-        else if (!strcasecmp(w[2], "mode"))
-            strcpy(buf, d->mode == PLAYING ? "playing" : d->mode == PAUSED ? "paused" : "stopped");
-        else if (!strcasecmp(w[2], "ready")) strcpy(buf, "true");
-        else if (!strcasecmp(w[2], "time")) strcpy(buf, "milliseconds");
         else return MCIERR_UNRECOGNIZED_KEYWORD;
         reply(ret, len, buf);
     } else {
