@@ -783,6 +783,7 @@ Partial Public Class SomeNativeCalls
             ' One writer is kept per file name. Switching to another name opens a new
             ' StreamWriter, which overwrites that file instead of appending.
             If sLogFile <> lastLogFile Then
+                If tmpLogFile IsNot Nothing Then tmpLogFile.Close()
                 tmpLogFile = New StreamWriter(sLogFile)
                 tmpLogFile.AutoFlush = True
                 lastLogFile = sLogFile
@@ -942,7 +943,7 @@ Partial Public Class SomeNativeCalls
 
                 ' A vehicle under 200 health explodes, except within 10 units of protectedPos,
                 ' where it keeps its damage.
-                If x.Health < 200 Then
+                If bExplodeCars AndAlso x.Health < 200 Then
                     If x.Position.DistanceTo(protectedPos) > 10 Then
                         x.Explode()
                     End If

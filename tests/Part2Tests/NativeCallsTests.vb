@@ -68,6 +68,11 @@ Public Class NativeCallsTests
         Using r As New StreamReader(New FileStream("debug.log", FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             Assert.Equal("first" & Environment.NewLine & "second" & Environment.NewLine, r.ReadToEnd())
         End Using
+        SomeNativeCalls.debugMsg("third", 1000, False, False, "other.log")
+        SomeNativeCalls.debugMsg("fourth", 1000, False, False, "debug.log")
+        Using r As New StreamReader(New FileStream("debug.log", FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Assert.Equal("fourth" & Environment.NewLine, r.ReadToEnd())
+        End Using
     End Sub
 
     <Fact>

@@ -98,6 +98,9 @@ Public Class WorldEffectsTests
         Assert.True(wreck.Velocity.Y < 0)
         Assert.Equal(0, wreck.Health)
         Assert.Equal(5, [Function].Log.Where(Function(x) x.Name = "SMASH_CAR_WINDOW").Count)
+        Dim kept As New Vehicle(New Model("pony"), c + New Vector3(0, -4, 0)) With {.Health = 150}
+        SomeNativeCalls.AddFakeExplosion(c, 8, bExplodeCars:=False)
+        Assert.Equal(150, kept.Health)
     End Sub
 
     Private Class Street
