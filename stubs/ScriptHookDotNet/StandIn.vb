@@ -203,9 +203,13 @@ Namespace GTA
                     clothes(Key(v(0), "m", v(1))) = CInt(v(2))
                     clothes(Key(v(0), "t", v(1))) = CInt(v(3))
                 Case "GET_CHAR_PROP_INDEX"
-                    Dim r As Integer = -1
-                    clothes.TryGetValue(Key(v(0), "p", v(1)), r)
+                    Dim r As Integer
+                    If Not clothes.TryGetValue(Key(v(0), "p", v(1)), r) Then r = -1
                     SetPointer(a(2), r)
+                Case "CLEAR_ALL_CHAR_PROPS"
+                    For Each k In clothes.Keys.Where(Function(c) c.StartsWith(DirectCast(v(0), Base.HandleObject).Handle & "/p/")).ToList()
+                        clothes.Remove(k)
+                    Next
                 Case "SET_CHAR_PROP_INDEX"
                     clothes(Key(v(0), "p", v(1))) = CInt(v(2))
                 Case "IS_VEHICLE_EXTRA_TURNED_ON"

@@ -19,6 +19,8 @@ Public Class ClothesTests
         SomeNativeCalls.setCharPropIndex(p, 2, 4)
         backup.reloadClothesInfo(p)
         Assert.Equal({2, 1, 1, 2}, {SomeNativeCalls.getCharDrawableVariation(p, 1), SomeNativeCalls.getCharTextureVar(p, 1), SomeNativeCalls.getCharDrawableVariation(p, 9), SomeNativeCalls.getCharTextureVar(p, 9)})
-        Assert.Equal({3, 0}, {SomeNativeCalls.getCharPropIndex(p, 0), SomeNativeCalls.getCharPropIndex(p, 2)})
+        Dim slot2 As New Native.Pointer(GetType(Integer))
+        Native.Function.Call("GET_CHAR_PROP_INDEX", p, 2, slot2)
+        Assert.Equal({3, -1}, {SomeNativeCalls.getCharPropIndex(p, 0), CInt(slot2.Value)})
     End Sub
 End Class
