@@ -8,7 +8,7 @@ dotnet build TRace.slnx -nologo -v q || exit 1
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 if [ -z "${DISPLAY:-}" ] && command -v Xvfb >/dev/null; then
-  Xvfb :99 -screen 0 1680x1050x24 >/dev/null 2>&1 &
+  Xvfb :99 -noreset -screen 0 1680x1050x24 >/dev/null 2>&1 &
   xvfb=$!
   export DISPLAY=:99
   for i in $(seq 50); do [ -e /tmp/.X11-unix/X99 ] && break; sleep 0.1; done
