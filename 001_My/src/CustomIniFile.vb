@@ -37,7 +37,7 @@ Public Class CustomIniFile
             WriteINI(sOption, sCategory, sDefault)
             Return sDefault
         Else
-            Return sValue
+            Return If(sValue = "-666.666.666", sDefault, sValue)
         End If
     End Function
 
@@ -56,7 +56,7 @@ Public Class CustomIniFile
             sValue = sValue.Replace(".", ",")
             If Not Double.TryParse(sValue, Globalization.NumberStyles.Float, Nothing, dValue) Then
                 sValue = sValue.Replace(",", ".")
-                If Not Double.TryParse(sValue, dValue) Then
+                If Not Double.TryParse(sValue, Globalization.NumberStyles.Float, Nothing, dValue) Then
                     dValue = dDefault
                 End If
             End If

@@ -24,12 +24,11 @@ Public Class CustomIniFile
         ' treated as missing.
         Dim out As String = ReadINI(sOption, sCategory, "-666.666.666")
 
-        ' With bWriteDefault False, a missing key returns the marker itself, not sDefault.
         If bWriteDefault AndAlso out = "-666.666.666" Then
             WriteINI(sOption, sCategory, sDefault)
             Return sDefault
         End If
-        Return out
+        Return If(out = "-666.666.666", sDefault, out)
     End Function
 
     Public Function settingsGetDouble(ByVal sOption As String, sCategory As String, dDefault As Double, Optional bWriteDefault As Boolean = True) As Double
@@ -46,7 +45,7 @@ Public Class CustomIniFile
             OutS = OutS.Replace(".", ",")
             If Not Double.TryParse(OutS, Globalization.NumberStyles.Float, Nothing, out) Then
                 OutS = OutS.Replace(",", ".")
-                If Not Double.TryParse(OutS, out) Then
+                If Not Double.TryParse(OutS, Globalization.NumberStyles.Float, Nothing, out) Then
                     out = dDefault
                 End If
             End If

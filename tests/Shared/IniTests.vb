@@ -8,6 +8,8 @@ Public Class IniTests
         Dim ini As New CustomIniFile()
         Assert.Equal("def", ini.settingsGetString("name", "general", "def"))
         Assert.Contains("name=def", File.ReadAllText(mainIni))
+        Assert.Equal("def", ini.settingsGetString("other", "general", "def", False))
+        Assert.DoesNotContain("other", File.ReadAllText(mainIni))
         ini.WriteINI("name", "general", "stored")
         Assert.Equal("stored", ini.settingsGetString("name", "general", "def"))
     End Sub
@@ -23,6 +25,16 @@ Public Class IniTests
         Assert.Equal(1.5, ini.settingsGetDouble("d", "s", 7))
         ini.WriteINI("d", "s", "abc")
         Assert.Equal(7.0, ini.settingsGetDouble("d", "s", 7))
+        ' Where ',' is the decimal separator and '.' groups thousands.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            ini.WriteINI("d", "s", "1.5")
+            Assert.Equal(1.5, ini.settingsGetDouble("d", "s", 7))
+            Assert.Equal(7.0, ini.settingsGetDouble("missing", "s", 7, False))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
