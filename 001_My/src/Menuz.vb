@@ -310,10 +310,10 @@ Public Class Menuz
                 End If
             Next
         Else
-            ' With no name, the current item is removed. index is not changed here. RemoveAt
-            ' throws on an empty list.
+            ' With no name, the current item is removed. RemoveAt throws on an empty list.
             items.RemoveAt(index)
         End If
+        If index >= items.Count Then index = items.Count - 1
     End Sub
 
     Function count()
@@ -578,6 +578,7 @@ Public Class Menuz
         If Not pFont Is Nothing Then scaling = pFont.Height / 20
         Native.Function.Call("SET_TEXT_SCALE", 0.19 * scaling, 0.3 * scaling)
         Native.Function.Call("SET_TEXT_DROPSHADOW", False)
+        If Not pFont Is Nothing AndAlso pFont.Effect = FontEffect.Edge Then Native.Function.Call("SET_TEXT_EDGE", 1, CInt(pFont.EffectColor.R), CInt(pFont.EffectColor.G), CInt(pFont.EffectColor.B), CInt(pFont.EffectColor.A))
         Native.Function.Call("SET_TEXT_COLOUR", CInt(col.R), CInt(col.G), CInt(col.B), CInt(col.A))
         ' Pixel coordinates become screen fractions. The y parameter is a Short, so it arrives
         ' rounded to a whole pixel.

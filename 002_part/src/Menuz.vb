@@ -260,6 +260,7 @@ finaly:
             items.RemoveAt(index)
 
         End If
+        If index >= items.Count Then index = items.Count - 1
 
     End Sub
     Public Function count()
@@ -576,6 +577,9 @@ finaly:
         Native.Function.Call("SET_TEXT_SCALE", 0.19 * multip, 0.3 * multip)
         ' The native shadow is off because a shadow copy is drawn by hand in drawTextAuxEffect.
         Native.Function.Call("SET_TEXT_DROPSHADOW", False)
+        If pFont IsNot Nothing AndAlso pFont.Effect = FontEffect.Edge Then
+            Native.Function.Call("SET_TEXT_EDGE", 1, pFont.EffectColor.R, pFont.EffectColor.G, pFont.EffectColor.B, pFont.EffectColor.A)
+        End If
         Native.Function.Call("SET_TEXT_COLOUR", col.R, col.G, col.B, col.A)
 
         ' Pixel positions are divided by the resolution, because the native takes screen fractions

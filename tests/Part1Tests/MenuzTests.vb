@@ -27,6 +27,10 @@ Public Class MenuzTests
         Assert.Null(menu.findItem("b"))
         menu.remove()
         Assert.Equal({"c"}, menu.items.Select(Function(i) i.name))
+        menu.addItem("d", "d: ", "", "")
+        menu.index = 1
+        menu.remove()
+        Assert.Equal("c", menu.actualItem().name)
     End Sub
 
     <Fact>
@@ -77,6 +81,10 @@ Public Class MenuzTests
         Assert.Contains("Title", StandIn.Screen())
         Assert.Contains("a: ", StandIn.Screen())
         Assert.Contains("b: 42", StandIn.Screen())
+        menu.textBorderColor = Drawing.Color.Red
+        menu.useBorderInsteadOfShadow(True)
+        menu.main_tick()
+        Assert.Contains(Native.Function.Log, Function(c) c.Name = "SET_TEXT_EDGE" AndAlso c.Args.SequenceEqual({1, 255, 0, 0, 255}))
         menu.Hide()
         StandIn.NewFrame()
         menu.main_tick()

@@ -25,6 +25,7 @@ Public Class MenuzTests
         m.index = 1
         m.remove()
         Assert.Same(b, m.items.Single())
+        Assert.Same(b, m.actualItem())
     End Sub
 
     <Fact>
@@ -96,6 +97,10 @@ Public Class MenuzTests
         StandIn.NewFrame()
         m.main_tick()
         Assert.Equal({"Title", "First", "Second: 3"}, StandIn.Screen().Distinct())
+        m.textBorderColor = Drawing.Color.Red
+        m.useBorderInsteadOfShadow(True)
+        m.main_tick()
+        Assert.Contains(Native.Function.Log, Function(c) c.Name = "SET_TEXT_EDGE" AndAlso c.Args.SequenceEqual({1, 255, 0, 0, 255}))
         m.Hide()
         StandIn.NewFrame()
         m.main_tick()
