@@ -1752,7 +1752,7 @@ Public Class TRace
         ra.ramp.FreezePosition = True
         ra.ramp.Collision = False
 
-        RE_editRace.ramps.Add(ra)
+        If Not RE_editRace.ramps.Contains(ra) Then RE_editRace.ramps.Add(ra)
         SomeNativeCalls.debugMsg("Ramp created.", 3000, True, True, "")
         timeWaitShowEditMsg = Now
     End Sub
@@ -2295,7 +2295,7 @@ Public Class TRace
                         ' than 65 m from the next checkpoint, slower than 40 and facing it.
                         If Not raceDrivers(pc).bPlayerCar AndAlso raceDrivers(pc).Car.isOnAllWheels AndAlso raceDrivers(pc).Car.Position.DistanceTo(raceDrivers(pc).actualRacePoints(0).pos) > 65 AndAlso raceDrivers(pc).Car.Speed < 40 Then
                             Dim needHeading As Double = Helper.DirectionToHeading(Vector3.Normalize(raceDrivers(pc).actualRacePoints(0).pos - raceDrivers(pc).Car.Position))
-                            If SomeNativeCalls.headingDiff(raceDrivers(pc).Car.Heading, needHeading) < 5 Then
+                            If Math.Abs(SomeNativeCalls.headingDiff(raceDrivers(pc).Car.Heading, needHeading)) < 5 Then
                                 raceDrivers(pc).Car.ApplyForce(raceDrivers(pc).Car.Direction * 0.2)
                             End If
                         End If

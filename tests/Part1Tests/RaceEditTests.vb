@@ -131,6 +131,11 @@ Public Class RaceEditTests
         Press(Keys.Return)
         Assert.NotEqual("", Ini("race_1.ini", "race_points", "point_3"))
         Assert.Single(Directory.GetFiles(folder))
+        ' R on the selected ramp adds no second entry, so one Del removes it.
+        Place(800, 0)
+        Press(Keys.R, Keys.R, Keys.Delete)
+        Ctrl(Keys.S)
+        Assert.Equal("", Ini("race_1.ini", "ramp_points", "point_2"))
 
         GoRow(rDone)
         Press(Keys.Return)
