@@ -24,7 +24,7 @@ Public Class ClothesBackup
 
     ''' <summary>
     ''' Each prop slot gets a native Int32 pointer for GET_CHAR_PROP_INDEX to write into.
-    ''' reloadClothesInfo passes these same pointers back.
+    ''' reloadClothesInfo passes the values they hold back.
     ''' </summary>
     Sub New()
         For i As Short = 0 To 8 Step 1
@@ -74,7 +74,7 @@ Public Class ClothesBackup
         ' Props worn now but not at save time would otherwise stay on.
         [Function].Call("CLEAR_ALL_CHAR_PROPS", p)
         For i As Short = 0 To 8 Step 1
-            [Function].Call("SET_CHAR_PROP_INDEX", p, i, prop(i))
+            [Function].Call("SET_CHAR_PROP_INDEX", p, i, CInt(prop(i).Value))
         Next
     End Sub
 End Class

@@ -33,7 +33,7 @@ Public Class NAudioPlayer
             bWorking = True
 
         Catch
-
+            If wfr IsNot Nothing Then wfr.Dispose()
         End Try
     End Sub
 

@@ -103,14 +103,20 @@ Public Class Rocket
             ' so it sits at the tail.
             PTFX_Y_Off = r.Model.GetDimensions.Y * -0.5
 
-            If (OH Is Nothing = False) Then OH.hideObject(r, False)
+            If (OH Is Nothing = False) Then
+                OH.hideObject(r, False)
+            Else
+                r.FreezePosition = True
+                r.Visible = False
+                r.Collision = False
+            End If
         End If
     End Sub
 
     Public Sub shoot(safePosition As Vector3)
 
-        ' A second shoot while in flight is ignored.
-        If launched = True OrElse readyToLaunch = False Then Return
+        ' A second shoot while in flight, or one with no rocket object, is ignored.
+        If launched = True OrElse readyToLaunch = False OrElse r Is Nothing Then Return
 
         speedAux = initial_Speed
 
@@ -208,6 +214,7 @@ Public Class Rocket
                 ' With no target the rocket arms at once.
                 If locked_vector3 = Vector3.Zero AndAlso locked_ped Is Nothing AndAlso locked_vehicle Is Nothing Then
                     readyToBlow = True
+                    [Function].Call("SET_OBJECT_RECORDS_COLLISIONS", r, True)
                 Else
                     Dim pos As Vector3
                     If locked_vector3 <> Vector3.Zero Then

@@ -90,8 +90,9 @@ Partial Public Class SomeNativeCalls
         Dim PTFXMuzzle As String = ""
         Dim PTFXShell As String = ""
         Dim name As String = ""
+        Dim xmlr As XmlTextReader = Nothing
         Try
-            Dim xmlr As New XmlTextReader(sFile)
+            xmlr = New XmlTextReader(sFile)
             ' With no resolver, the reader does not fetch external entities or DTDs that the file
             ' refers to.
             xmlr.XmlResolver = Nothing
@@ -104,7 +105,7 @@ Partial Public Class SomeNativeCalls
                             If (xmlr.MoveToAttribute("type")) Then name = xmlr.Value
                         ElseIf xmlr.Name = "data" Then
                             If (xmlr.MoveToAttribute("timebetweenshots")) Then
-                                If (Not Double.TryParse(xmlr.Value, timeBetweenShots)) Then Continue Do
+                                If (Not Double.TryParse(xmlr.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, timeBetweenShots)) Then timeBetweenShots = -1 : Continue Do
                                 xmlr.MoveToFirstAttribute()
                             End If
                         ElseIf xmlr.Name = "assets" Then
@@ -144,6 +145,8 @@ Partial Public Class SomeNativeCalls
             ' A file that is missing or unreadable ends up here. Entries added before the failure
             ' stay in the list.
             debugMsg("Error while reading weapon info: " & e.Message, 5000, True, True, "")
+        Finally
+            If xmlr IsNot Nothing Then xmlr.Close()
         End Try
     End Sub
 
@@ -198,7 +201,7 @@ Partial Public Class SomeNativeCalls
 
     Public Shared Function setCharDrawableVar(ByVal p As Ped, ByVal component As Integer, ByVal compVar As Integer, ByVal texVar As Integer) As Boolean
         Dim originalCompVar As Integer = getCharDrawableVariation(p, component)
-        Dim maxTexVar As Integer = getCharMaxTetureVar(p, component)
+        Dim maxTexVar As Integer = getCharMaxTetureVar(p, component, compVar)
 
         ' A texture index above the highest one found falls back to 0 instead of being passed on.
         If (texVar <= maxTexVar) Then
@@ -408,6 +411,8 @@ Partial Public Class SomeNativeCalls
         Dim myEncoderParameter As New Imaging.EncoderParameter(myEncoder, 100L)
         myEncoderParameters.Param(0) = myEncoderParameter
         captureImage.Save(path, jgpEncoder, myEncoderParameters)
+        captureGraphics.Dispose()
+        captureImage.Dispose()
 
         ' Success only means a file exists at the path afterwards, which may be an older file.
         Return System.IO.File.Exists(path)

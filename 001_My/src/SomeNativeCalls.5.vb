@@ -217,6 +217,7 @@ Partial Public Class SomeNativeCalls
                         ' With released and ready both False, later ticks take the reattach branch
                         ' below.
                         released = False
+                        timeWaitReattach = Now
                         Return True
                     End If
 
@@ -586,7 +587,7 @@ Partial Public Class SomeNativeCalls
                 If bCenter Then
                     SomeNativeCalls.drawTextWithEffect.drawCentered(e.Graphics, sMsg, YPos)
                 Else
-                    SomeNativeCalls.drawTextWithEffect.draw(e.Graphics, sMsg, x * height_Coef, YPos)
+                    SomeNativeCalls.drawTextWithEffect.draw(e.Graphics, sMsg, x, YPos)
                 End If
             End If
         End Sub
@@ -617,7 +618,7 @@ Partial Public Class SomeNativeCalls
         End Sub
 
         Public Sub draw(ByVal g As GTA.Graphics, ByVal text As String, ByVal x As Double, ByVal y As Double)
-            g.DrawRectangle(840 * height_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, backGroundColor)
+            g.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, backGroundColor)
 
             font.Effect = FontEffect.Shadow
             font.EffectColor = textShadowColor

@@ -301,15 +301,15 @@ Partial Public Class SomeNativeCalls
         iStart = CShort(s.IndexOf("x:"))
         iEnd = CShort(s.IndexOf(" ", iStart + 1))
         ' The length runs one character past the number, and Trim drops the extra space.
-        If iStart < iEnd Then result.X = CSng(s.Substring(iStart + 2, iEnd - iStart - 1).Trim())
+        If iStart > -1 AndAlso iStart < iEnd Then result.X = CSng(s.Substring(iStart + 2, iEnd - iStart - 1).Trim())
 
         iStart = CShort(s.IndexOf("y:"))
         iEnd = CShort(s.IndexOf(" ", iStart + 1))
-        If iStart < iEnd Then result.Y = CSng(s.Substring(iStart + 2, iEnd - iStart - 1).Trim())
+        If iStart > -1 AndAlso iStart < iEnd Then result.Y = CSng(s.Substring(iStart + 2, iEnd - iStart - 1).Trim())
 
         iStart = CShort(s.IndexOf("z:"))
         iEnd = CShort(s.IndexOf(" ", iStart + 1))
-        If iStart < iEnd Then result.Z = CSng(s.Substring(iStart + 2, iEnd - iStart - 1).Trim())
+        If iStart > -1 AndAlso iStart < iEnd Then result.Z = CSng(s.Substring(iStart + 2, iEnd - iStart - 1).Trim())
 
         Return result
     End Function
@@ -401,7 +401,7 @@ Partial Public Class SomeNativeCalls
                         ' Force falls off linearly with distance. For example, with radius 10, a
                         ' car 4 units away gets force 6, so damage_car gets 300 and 600 times
                         ' damageMulti.
-                        force = radius - v.Position.DistanceTo(pos)
+                        force = Math.Max(0, radius - v.Position.DistanceTo(pos))
                         direction = Vector3.Normalize(v.Position + Vector3.WorldUp - pos)
                         v.ApplyForce(direction * CSng(force), direction * 0.5F)
                         For windowIndex As Short = 0 To 4

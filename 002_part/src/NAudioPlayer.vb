@@ -25,6 +25,7 @@ Public Class NAudioPlayer
             ' early or 0.
             bWorking = True
         Catch
+            If wfr IsNot Nothing Then wfr.Dispose()
         End Try
     End Sub
 

@@ -65,9 +65,10 @@ Partial Public Class SomeNativeCalls
         Dim sPTFXMuzzle As String = ""
         Dim sPTFXShell As String = ""
         Dim sName As String = ""
+        Dim xmlRead As XmlTextReader = Nothing
 
         Try
-            Dim xmlRead As New XmlTextReader(sFile)
+            xmlRead = New XmlTextReader(sFile)
             ' No resolver is set, so external references in the file are not loaded.
             xmlRead.XmlResolver = Nothing
 
@@ -81,7 +82,7 @@ Partial Public Class SomeNativeCalls
 
                         ElseIf xmlRead.Name = "data" Then
                             If xmlRead.MoveToAttribute("timebetweenshots") Then
-                                If Not Double.TryParse(xmlRead.Value, dTimeShot) Then Continue Do
+                                If Not Double.TryParse(xmlRead.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dTimeShot) Then dTimeShot = -1 : Continue Do
 
                                 xmlRead.MoveToFirstAttribute()
 
@@ -132,6 +133,8 @@ Partial Public Class SomeNativeCalls
 
         Catch ex As Exception
             debugMsg("Error while reading weapon info: " & ex.Message)
+        Finally
+            If xmlRead IsNot Nothing Then xmlRead.Close()
         End Try
 
 

@@ -65,7 +65,7 @@ Partial Public Class SomeNativeCalls
     ''' </summary>
     Public Shared Function setCharDrawableVar(ByVal p As Ped, ByVal component As Integer, ByVal compVar As Integer, ByVal texVar As Integer) As Boolean
         Dim currCompVar As Integer = getCharDrawableVariation(p, component)
-        Dim limite As Integer = getCharMaxTetureVar(p, component)
+        Dim limite As Integer = getCharMaxTetureVar(p, component, compVar)
         If texVar <= limite Then
             limite = texVar
         Else
@@ -293,6 +293,8 @@ Partial Public Class SomeNativeCalls
 
 
         myImage.Save(path, GetEncoder(ImageFormat.Jpeg), EncoderParams)
+        g.Dispose()
+        myImage.Dispose()
 
         Return IO.File.Exists(path)
 
@@ -476,6 +478,7 @@ explo:
                     End If
 
                     released = False
+                    timeWaitReattach = Now
                     Return True
 
 noExplo:

@@ -485,7 +485,7 @@ Partial Public Class SomeNativeCalls
         End Sub
         Public Sub draw(ByVal g As GTA.Graphics, ByVal text As String, ByVal x As Double, ByVal y As Double)
             ' 840 and 1680 are the middle and the full width of the 1680 reference layout.
-            g.DrawRectangle(840 * height_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, backGroundColor)
+            g.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, backGroundColor)
             textFont.Effect = FontEffect.Shadow
             textFont.EffectColor = textShadowColor
             g.DrawText(text, x * width_Coef, y * height_Coef, textColor, textFont)
@@ -525,7 +525,7 @@ Partial Public Class SomeNativeCalls
                 If bCenter Then
                     drawTextWithEffect.drawCentered(e.Graphics, sMsg, YPos)
                 Else
-                    drawTextWithEffect.draw(e.Graphics, sMsg, x * height_Coef, YPos)
+                    drawTextWithEffect.draw(e.Graphics, sMsg, x, YPos)
                 End If
             End If
         End Sub
@@ -827,17 +827,17 @@ Partial Public Class SomeNativeCalls
 
         tmpPos = s.IndexOf("x:")
         tmpPos2 = s.IndexOf(" ", tmpPos + 1)
-        If tmpPos < tmpPos2 Then
+        If tmpPos > -1 AndAlso tmpPos < tmpPos2 Then
             returnValue.X = s.Substring(tmpPos + 2, tmpPos2 - tmpPos - 1).Trim
         End If
         tmpPos = s.IndexOf("y:")
         tmpPos2 = s.IndexOf(" ", tmpPos + 1)
-        If tmpPos < tmpPos2 Then
+        If tmpPos > -1 AndAlso tmpPos < tmpPos2 Then
             returnValue.Y = s.Substring(tmpPos + 2, tmpPos2 - tmpPos - 1).Trim
         End If
         tmpPos = s.IndexOf("z:")
         tmpPos2 = s.IndexOf(" ", tmpPos + 1)
-        If tmpPos < tmpPos2 Then
+        If tmpPos > -1 AndAlso tmpPos < tmpPos2 Then
             returnValue.Z = s.Substring(tmpPos + 2, tmpPos2 - tmpPos - 1).Trim
         End If
 
@@ -929,7 +929,7 @@ Partial Public Class SomeNativeCalls
 
                 ' Force grows toward the centre: with radius 10 and a vehicle 4 away, dForce is 6,
                 ' and damage_car receives 300 and 600 * damageMulti.
-                dForce = radius - x.Position.DistanceTo(pos)
+                dForce = Math.Max(0, radius - x.Position.DistanceTo(pos))
                 ' Pushing away from a point one unit below the vehicle makes the blast also lift
                 ' it.
                 dirForce = Vector3.Normalize(x.Position + Vector3.WorldUp - pos)
@@ -1089,15 +1089,15 @@ fim:
         waitEx(time)
     End Sub
     ''' <summary>
-    ''' Requests again every 10 milliseconds and returns False after 500 milliseconds without the
-    ''' model loading.
+    ''' Requests again every 10 milliseconds and returns False after timeOut milliseconds without
+    ''' the model loading.
     ''' </summary>
     Public Function requestModel(ByVal iModel As Integer, Optional ByVal timeOut As Short = 500)
         Dim tmpTime As DateTime = Now
         Do Until [Function].Call(Of Boolean)("HAS_MODEL_LOADED", iModel)
             [Function].Call("REQUEST_MODEL", iModel)
             Game.WaitInCurrentScript(10)
-            If Now.Subtract(tmpTime).TotalMilliseconds > 500 Then Return False
+            If Now.Subtract(tmpTime).TotalMilliseconds > timeOut Then Return False
         Loop
         Return True
     End Function
@@ -1901,6 +1901,7 @@ fim:
                         Try
                             If v IsNot Nothing AndAlso Not protectedCars.Contains(v) Then
                                 veh = v
+                                protectedCars.Add(v)
                                 Exit For
                             End If
                         Catch

@@ -132,6 +132,8 @@ Namespace GTA
         End Sub
         ''' <summary>A collision recorded since SET_OBJECT_RECORDS_COLLISIONS last turned recording off.</summary>
         Public HasCollided As Boolean
+        ''' <summary>Set by SET_OBJECT_RECORDS_COLLISIONS: HAS_OBJECT_COLLIDED_WITH_ANYTHING answers only while on.</summary>
+        Public RecordsCollisions As Boolean
     End Class
 
     Public Class Ped

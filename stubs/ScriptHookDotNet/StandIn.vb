@@ -132,7 +132,8 @@ Namespace GTA
         End Function
 
         Friend Shared Function AnswerNative(name As String, a As Parameter()) As Object
-            Dim v = Function(i As Integer) a(i).Value
+            ' A Pointer passed where a native reads a value is an address, not the value it holds.
+            Dim v = Function(i As Integer) If(TypeOf a(i) Is Pointer, a(i), a(i).Value)
             Select Case name.ToUpperInvariant()
                 Case "HAS_MODEL_LOADED", "HAS_SCRIPT_LOADED", "HAVE_ANIMS_LOADED", "USING_STANDARD_CONTROLS"
                     Return True
@@ -197,8 +198,10 @@ Namespace GTA
                     Dim r As Integer = 0
                     clothes.TryGetValue(Key(v(0), If(name.Contains("DRAWABLE"), "m", "t"), v(1)), r)
                     Return r
-                Case "GET_NUMBER_OF_CHAR_DRAWABLE_VARIATIONS", "GET_NUMBER_OF_CHAR_TEXTURE_VARIATIONS"
+                Case "GET_NUMBER_OF_CHAR_DRAWABLE_VARIATIONS"
                     Return 3
+                Case "GET_NUMBER_OF_CHAR_TEXTURE_VARIATIONS" ' drawable d has d + 1 textures
+                    Return CInt(v(2)) + 1
                 Case "SET_CHAR_COMPONENT_VARIATION"
                     clothes(Key(v(0), "m", v(1))) = CInt(v(2))
                     clothes(Key(v(0), "t", v(1))) = CInt(v(3))
@@ -256,8 +259,9 @@ Namespace GTA
                     ShowMessage(CStr(v(1)), CInt(v(2)))
                 Case "HAS_OBJECT_COLLIDED_WITH_ANYTHING"
                     Dim o = DirectCast(v(0), Entity)
-                    Return o.HasCollided OrElse Entities.Exists(Function(e) e IsNot o AndAlso e.Collision AndAlso e.Position.DistanceTo(o.Position) < 2)
+                    Return o.RecordsCollisions AndAlso (o.HasCollided OrElse Entities.Exists(Function(e) e IsNot o AndAlso e.Collision AndAlso e.Position.DistanceTo(o.Position) < 2))
                 Case "SET_OBJECT_RECORDS_COLLISIONS"
+                    DirectCast(v(0), Entity).RecordsCollisions = CBool(v(1))
                     If Not CBool(v(1)) Then DirectCast(v(0), Entity).HasCollided = False
                 Case "SET_CAR_COLLISION"
                     DirectCast(v(0), Entity).Collision = CBool(v(1))

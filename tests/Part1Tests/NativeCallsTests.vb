@@ -7,6 +7,7 @@ Public Class NativeCallsTests
     Public Sub StringToVector3_ReadsBackAVectorsText()
         Dim v As New Vector3(1.5F, -2, 3)
         Assert.Equal(v, SomeNativeCalls.StringToVector3(v.ToString(), Vector3.Zero))
+        Assert.Equal(New Vector3(7, 2, 3), SomeNativeCalls.StringToVector3("Y:2 Z:3", New Vector3(7, 8, 9))) ' no x: its default stays
     End Sub
 
     Private Function Calls(name As String) As List(Of Native.NativeCall)
@@ -45,6 +46,7 @@ Public Class NativeCallsTests
         Threading.Thread.Sleep(120)
         Assert.True(r.tick())
         Assert.Equal(New Vector3(50, 20, 5), StandIn.Explosions.Single())
+        Threading.Thread.Sleep(110)
         Assert.False(r.tick())
         Assert.Equal(car, r.Rocket.AttachedTo)
         Assert.True(r.shoot(Vector3.WorldNorth))
@@ -228,6 +230,8 @@ Public Class NativeCallsTests
         Assert.Equal(New Vector3(7, 8, 9), snc.attachBlipToCoord(New Vector3(7, 8, 9)).Position)
         Assert.Equal(ColorIndex.TaxiYellow, snc.strToCarColor("TaxiYellow", ColorIndex.Black))
         Assert.Equal(ColorIndex.Black, snc.strToCarColor("taxiyellow", ColorIndex.Black))
+        Assert.True(SomeNativeCalls.setCharDrawableVar(p, 1, 1, 1)) ' a texture that only the new drawable has
+        Assert.Equal({1, 1}, {SomeNativeCalls.getCharDrawableVariation(p, 1), SomeNativeCalls.getCharTextureVar(p, 1)})
         Assert.True(SomeNativeCalls.setCharDrawableVar(p, 1, 2, 5))
         Assert.Equal({2, 0}, {SomeNativeCalls.getCharDrawableVariation(p, 1), SomeNativeCalls.getCharTextureVar(p, 1)})
         car.Health = 600

@@ -13,6 +13,7 @@ Public Class RocketTests
         For Each aim In aims
             Dim r As New Rocket("cj_rpg_rocket", 500, launch)
             Assert.Equal(New Model("cj_rpg_rocket"), r.r.Model)
+            Assert.True(r.r.FreezePosition AndAlso Not r.r.Visible) ' idle until shot
             aim.Key.Invoke(r)
             r.shoot(launch)
             r.Tick()
@@ -48,6 +49,11 @@ Public Class RocketTests
             Assert.True(oh.objects.Contains(r.r) AndAlso Not r.r.Visible AndAlso r.r.AttachedTo = oh.attachMaster)
         Next
         Assert.True(car.Velocity.Y > 0 AndAlso ped.Velocity.X > 0)
+        r.setTarget_Vector(Vector3.Zero) ' no target: armed at once
+        r.shoot(launch)
+        r.r.Position = New Vector3(100, 30, 5)
+        r.Tick()
+        Assert.Equal(3, StandIn.Explosions.Count)
     End Sub
 
     <Fact>

@@ -14,6 +14,7 @@ Public Class NativeCallsTests
     Public Sub StringToVector3_ReadsBackAVectorsText()
         Dim v As New Vector3(1.5F, -2, 3)
         Assert.Equal(v, SomeNativeCalls.StringToVector3(v.ToString(), Vector3.Zero))
+        Assert.Equal(New Vector3(7, 2, 3), SomeNativeCalls.StringToVector3("Y:2 Z:3", New Vector3(7, 8, 9))) ' no x: its default stays
     End Sub
 
     <Fact>

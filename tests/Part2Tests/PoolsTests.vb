@@ -38,9 +38,11 @@ Public Class PoolsTests
     <Fact>
     Public Sub CreateVehicle_TakesAnUnprotectedOneInTheWorld_NeverAProtectedOne()
         Dim parked As New Vehicle(New Model("pool_pony"), New Vector3(9, 0, 0))
-        Dim a, b, c As Vehicle
+        Dim a, b, c, d As Vehicle
         SomeNativeCalls.createVehicle(a, "pool_pony", New Vector3(1, 0, 0), True)
         Assert.Same(parked, a)
+        SomeNativeCalls.createVehicle(d, "pool_pony", New Vector3(1, 0, 0), True)
+        Assert.NotSame(parked, d)
         SomeNativeCalls.createVehicle(b, "pool_pony", New Vector3(1, 0, 0), False)
         Assert.NotSame(parked, b)
         Assert.Equal(New Vector3(1, 0, 0), b.Position)

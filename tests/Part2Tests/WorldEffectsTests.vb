@@ -66,6 +66,7 @@ Public Class WorldEffectsTests
         rocket.HasCollided = True
         Assert.True(r.tick())
         Assert.Equal({New Vector3(5, 30, 2)}, StandIn.Explosions)
+        Thread.Sleep(110)
         Assert.False(r.tick())
         Assert.Same(car, rocket.AttachedTo)
         Assert.True(r.shoot(New Vector3(0, 1, 0)))
