@@ -89,8 +89,8 @@ Public Class Menuz
 
     Private bMouseOver As Boolean = False
 
-    Private fontAux As New Font(22, 2)
-    Private fontFullDescr As New Font(22, 2)
+    Private fontAux As New Font(22, FontScaling.ScreenUnits)
+    Private fontFullDescr As New Font(22, FontScaling.ScreenUnits)
 
     Private cursorIcon As Integer = -1, cursorLinkIcon As Integer = 0
     Private bFinishMouse As Boolean = False
@@ -115,62 +115,37 @@ Public Class Menuz
         height_Coef = 0
 
         Dim loadCFG As New CustomIniFile("")
-        Dim testBone As Bone = -1
+        Dim phoneState As Integer = -1
 
-        ' testBone is set to -1 just above, so the phone scripts are always terminated, reloaded
+        ' phoneState is set to -1 just above, so the phone scripts are always terminated, reloaded
         ' and restarted when a menu is constructed.
-        If Not testBone = 0 Then
-            Dim mHandle As String = "TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME"
-            Dim mArgs As Native.Parameter() = {"SPcellphoneMain"}
-            Native.Function.Call(mHandle, mArgs)
-
-            mHandle = "TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME"
-            mArgs = {"SPcellphone"}
-            Native.Function.Call(mHandle, mArgs)
-
-            mHandle = "TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME"
-            mArgs = {"SPcellphoneNetwork"}
-            Native.Function.Call(mHandle, mArgs)
+        If Not phoneState = 0 Then
+            Native.Function.Call("TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME", "SPcellphoneMain")
+            Native.Function.Call("TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME", "SPcellphone")
+            Native.Function.Call("TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME", "SPcellphoneNetwork")
 
             Game.WaitInCurrentScript(100)
 
-            mHandle = "REQUEST_SCRIPT"
-            mArgs = {"SPcellphoneMain"}
-            Native.Function.Call(mHandle, mArgs)
+            Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneMain")
+            Native.Function.Call("REQUEST_SCRIPT", "SPcellphone")
+            Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneNetwork")
 
-            mHandle = "REQUEST_SCRIPT"
-            mArgs = {"SPcellphone"}
-            Native.Function.Call(mHandle, mArgs)
-
-            mHandle = "REQUEST_SCRIPT"
-            mArgs = {"SPcellphoneNetwork"}
-            Native.Function.Call(mHandle, mArgs)
-
-            Dim bStartTime As Date = Now
-            Dim varHandle As Bone = 0
+            Dim startTime As Date = Now
+            Dim loadState As Integer = 0
             ' Polls every 5 ms until all three phone scripts report loaded. If 500 ms pass first,
-            ' varHandle becomes -1 and none of the three are started.
+            ' loadState becomes -1 and none of the three are started.
             While Not (Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphone") AndAlso Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneMain")) OrElse Not Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneNetwork")
                 Game.WaitInCurrentScript(5)
-                Dim elap As TimeSpan = Now.Subtract(bStartTime)
-                If elap.TotalMilliseconds > 500 Then 'Wait max 500ms
-                    varHandle = -1
+                If Now.Subtract(startTime).TotalMilliseconds > 500 Then 'Wait max 500ms
+                    loadState = -1
                     Exit While
                 End If
             End While
 
-            If Not varHandle = -1 Then
-                mHandle = "START_NEW_SCRIPT"
-                mArgs = {"SPcellphoneMain", 16888}
-                Native.Function.Call(mHandle, mArgs)
-
-                mHandle = "START_NEW_SCRIPT"
-                mArgs = {"SPcellphone", 16888}
-                Native.Function.Call(mHandle, mArgs)
-
-                mHandle = "START_NEW_SCRIPT"
-                mArgs = {"SPcellphoneNetwork", 16888}
-                Native.Function.Call(mHandle, mArgs)
+            If Not loadState = -1 Then
+                Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneMain", 16888)
+                Native.Function.Call("START_NEW_SCRIPT", "SPcellphone", 16888)
+                Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneNetwork", 16888)
             End If
         End If
 
@@ -209,41 +184,24 @@ Public Class Menuz
             If shoudlRestorePhoneScripts Then
                 shoudlRestorePhoneScripts = False
 
-                Dim mHandle As String = "REQUEST_SCRIPT"
-                Dim mArgs As Native.Parameter() = {"SPcellphoneMain"}
-                Native.Function.Call(mHandle, mArgs)
+                Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneMain")
+                Native.Function.Call("REQUEST_SCRIPT", "SPcellphone")
+                Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneNetwork")
 
-                mHandle = "REQUEST_SCRIPT"
-                mArgs = {"SPcellphone"}
-                Native.Function.Call(mHandle, mArgs)
-
-                mHandle = "REQUEST_SCRIPT"
-                mArgs = {"SPcellphoneNetwork"}
-                Native.Function.Call(mHandle, mArgs)
-
-                Dim bStartTime As Date = Now
-                Dim varHandle As Bone = 0
+                Dim startTime As Date = Now
+                Dim loadState As Integer = 0
                 While Not (Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphone") AndAlso Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneMain")) OrElse Not Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneNetwork")
                     Game.WaitInCurrentScript(5)
-                    Dim elap As TimeSpan = Now.Subtract(bStartTime)
-                    If elap.TotalMilliseconds > 500 Then 'Wait max 500ms
-                        varHandle = -1
+                    If Now.Subtract(startTime).TotalMilliseconds > 500 Then 'Wait max 500ms
+                        loadState = -1
                         Exit While
                     End If
                 End While
 
-                If Not varHandle = -1 Then
-                    mHandle = "START_NEW_SCRIPT"
-                    mArgs = {"SPcellphoneMain", 16888}
-                    Native.Function.Call(mHandle, mArgs)
-
-                    mHandle = "START_NEW_SCRIPT"
-                    mArgs = {"SPcellphone", 16888}
-                    Native.Function.Call(mHandle, mArgs)
-
-                    mHandle = "START_NEW_SCRIPT"
-                    mArgs = {"SPcellphoneNetwork", 16888}
-                    Native.Function.Call(mHandle, mArgs)
+                If Not loadState = -1 Then
+                    Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneMain", 16888)
+                    Native.Function.Call("START_NEW_SCRIPT", "SPcellphone", 16888)
+                    Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneNetwork", 16888)
                 End If
 
             End If
@@ -262,15 +220,15 @@ Public Class Menuz
     Sub useBorderInsteadOfShadow(ByVal bUseBorder As Boolean)
         bUseBorderInsteadOfShadow = bUseBorder
 
-        fontAux = New Font(20, 2)
+        fontAux = New Font(20, FontScaling.ScreenUnits)
         ' fontFullDescr scales with height_Coef but fontAux does not. Both fonts are rebuilt, so a
         ' previously set border is dropped when bUseBorder is False.
-        fontFullDescr = New Font(Math.Round(20 * height_Coef, 0), 2)
+        fontFullDescr = New Font(Math.Round(20 * height_Coef, 0), FontScaling.ScreenUnits)
         If bUseBorderInsteadOfShadow Then
-            fontAux.Effect = 2
+            fontAux.Effect = FontEffect.Edge
             fontAux.EffectColor = textBorderColor
             fontAux.EffectSize = borderSize
-            fontFullDescr.Effect = 2
+            fontFullDescr.Effect = FontEffect.Edge
             fontFullDescr.EffectColor = textBorderColor
             fontFullDescr.EffectSize = borderSize
         End If
@@ -728,14 +686,14 @@ Public Class Menuz
                 Native.Function.Call("REQUEST_SCRIPT", s)
             Next
 
-            Dim bStartTime As Date = Now
-            Dim varHandle As Bone = 0
+            Dim startTime As Date = Now
+            Dim loadState As Integer = 0
             ' Waits at least one 5 ms step before checking. With an empty varList the count test
             ' passes at once (0 = 0). After 500 ms it gives up and starts nothing.
             While True
                 GTA.Game.WaitInCurrentScript(5)
-                If Now.Subtract(bStartTime).TotalMilliseconds > 500 Then 'Wait max 500ms
-                    varHandle = -1
+                If Now.Subtract(startTime).TotalMilliseconds > 500 Then 'Wait max 500ms
+                    loadState = -1
                     Exit While
                 End If
 
@@ -746,7 +704,7 @@ Public Class Menuz
                 If loadedCells = varList.Count Then Exit While
             End While
 
-            If Not varHandle = -1 Then
+            If Not loadState = -1 Then
                 For Each s As String In varList
                     Native.Function.Call("START_NEW_SCRIPT", s, 16888)
                 Next
