@@ -4,7 +4,7 @@ Imports GTA.Native
 Partial Public Class SomeNativeCalls
 
     Public Shared Function stringToInt32(ByVal s As String, ByVal iDefault As Integer) As Integer
-        Dim i As New Integer
+        Dim i As Integer
         ' A string that is Nothing or unparsable returns iDefault; parsing uses the current
         ' culture.
         If (Int32.TryParse(s, i)) Then
@@ -16,11 +16,11 @@ Partial Public Class SomeNativeCalls
 
 
     Public Shared Function stringToDouble(ByVal s As String, ByVal dDefault As Double) As Double
-        Dim i As New Double
+        Dim d As Double
         ' Parsing uses the current culture, so the decimal separator that is accepted depends on
         ' system settings.
-        If (Double.TryParse(s, i)) Then
-            Return i
+        If (Double.TryParse(s, d)) Then
+            Return d
         Else
             Return dDefault
         End If
@@ -146,15 +146,15 @@ Partial Public Class SomeNativeCalls
 
         ' The wait budget is 100 ms spent in 10 ms steps, so there are at most ten waits. True
         ' means the animation was seen playing while budget was still left.
-        Dim i As Double = 100
-        Dim s As Double = 10
+        Dim timeOutCount As Double = 100
+        Dim waitTime As Double = 10
 
-        While (i > 0 AndAlso Not p.Animation.isPlaying(animset, animName))
-            i -= s
-            GTA.Game.WaitInCurrentScript(CInt(s))
+        While (timeOutCount > 0 AndAlso Not p.Animation.isPlaying(animset, animName))
+            timeOutCount -= waitTime
+            GTA.Game.WaitInCurrentScript(CInt(waitTime))
         End While
 
-        Return i > 0
+        Return timeOutCount > 0
     End Function
 
     Public Function isPlayingAnim(ByVal p As GTA.Ped, ByVal animSet As String, ByVal animName As String, Optional timeToIgnore As Double = 2) As Boolean
@@ -165,7 +165,7 @@ Partial Public Class SomeNativeCalls
         If isPlayingAnim Then
             Dim timePtr = New GTA.Native.Pointer(GetType(Single))
             GTA.Native.Function.Call("GET_CHAR_ANIM_CURRENT_TIME", p, animSet, animName, timePtr)
-            isPlayingAnim = CType(timePtr, GTA.Native.Parameter).Value < timeToIgnore
+            isPlayingAnim = timePtr.Value < timeToIgnore
         End If
     End Function
 
@@ -231,13 +231,13 @@ Partial Public Class SomeNativeCalls
             If (bGetGameViewPortID) Then
                 Dim vpp As New GTA.Native.Pointer(GetType(Integer))
                 GTA.Native.Function.Call("GET_GAME_VIEWPORT_ID", vpp)
-                gameViewPortID = CInt(CType(vpp, GTA.Native.Parameter).Value)
+                gameViewPortID = CInt(vpp.Value)
                 bGetGameViewPortID = False
             End If
 
             ' http://gtaforums.com/topic/705667-draw-icon-at-coordinates/page__view__findpost__p__1147304281
             GTA.Native.Function.Call("GET_VIEWPORT_POSITION_OF_COORD", posOn3D.X, posOn3D.Y, posOn3D.Z, gameViewPortID, X_3dTo2d_Pointer, Y_3dTo2d_Pointer)
-            Return New GTA.Vector2(CType(X_3dTo2d_Pointer, GTA.Native.Parameter).Value, CType(Y_3dTo2d_Pointer, GTA.Native.Parameter).Value)
+            Return New GTA.Vector2(X_3dTo2d_Pointer.Value, Y_3dTo2d_Pointer.Value)
         Catch
             ' Any failure gives (0, 0), which cannot be told apart from a real screen position at
             ' the origin.
@@ -274,7 +274,7 @@ Partial Public Class SomeNativeCalls
             GTA.Native.Function.Call("GET_MAX_WANTED_LEVEL", maxWanted)
             ' Raises the cap only when it is below the requested stars. A failed read is swallowed
             ' and the change still goes ahead.
-            If CType(maxWanted, GTA.Native.Parameter).Value < stars Then GTA.Native.Function.Call("SET_MAX_WANTED_LEVEL", CInt(stars))
+            If maxWanted.Value < stars Then GTA.Native.Function.Call("SET_MAX_WANTED_LEVEL", CInt(stars))
         Catch : End Try
 
         ' Above 4 stars the cap is set to 6 whatever the read returned.

@@ -18,8 +18,7 @@ Partial Public Class SomeNativeCalls
                 ' A timeWaitShootAgain of 0 or less disables the cooldown. timeWait starts at
                 ' Date.MinValue, so the first shot always passes.
                 If timeWaitShootAgain > 0 Then
-                    Dim timeSpann As TimeSpan = Now.Subtract(timeWait)
-                    If timeSpann.TotalMilliseconds >= timeWaitShootAgain Then
+                    If Now.Subtract(timeWait).TotalMilliseconds >= timeWaitShootAgain Then
                         timeWait = Now
                     Else
                         Return False
@@ -196,8 +195,7 @@ Partial Public Class SomeNativeCalls
                         ' steering, so the rocket keeps flying.
                         If SomeNativeCalls.object_hasCollided(Rocket) Then
                             If timeWaitAfterShootValue > 0 Then
-                                Dim timeSpann As TimeSpan = Now.Subtract(timeWaitAfterShoot)
-                                If timeSpann.TotalMilliseconds <= timeWaitAfterShootValue Then
+                                If Now.Subtract(timeWaitAfterShoot).TotalMilliseconds <= timeWaitAfterShootValue Then
                                     Call SomeNativeCalls.object_setRecordCollisions(Rocket, False)
                                     Call SomeNativeCalls.object_setRecordCollisions(Rocket, True)
                                     Return False
@@ -261,9 +259,8 @@ Partial Public Class SomeNativeCalls
                     GTA.Native.Function.Call("SET_OBJECT_INITIAL_VELOCITY", Rocket, target.X * flightSpeed, target.Y * flightSpeed, target.Z * flightSpeed)
 
                 ElseIf Not ready Then
-                    Dim timeSpann As TimeSpan = Now.Subtract(timeWaitReattach)
                     ' Reattaches once more than 100 ms separate now from timeWaitReattach.
-                    If timeSpann.TotalMilliseconds > 100 Then
+                    If Now.Subtract(timeWaitReattach).TotalMilliseconds > 100 Then
                         Call attach()
                     End If
                 End If
@@ -403,9 +400,9 @@ Partial Public Class SomeNativeCalls
             If Not bWorking Then Return 0
             If bUseNaudio2 Then Return nPlayer.length
             Try
-                Dim lenght As String = Space(128)
-                Call mciSendString("status " & sAlias & " length", lenght, 255, 0)
-                Return Integer.Parse(lenght.Trim)
+                Dim retValue As String = Space(128)
+                Call mciSendString("status " & sAlias & " length", retValue, 255, 0)
+                Return Integer.Parse(retValue.Trim)
             Catch
                 Return 0
             End Try

@@ -41,13 +41,13 @@ Partial Public Class SomeNativeCalls
     ''' never loaded.
     ''' </summary>
     Public Function getPedWeaponConfig(ByVal p As Ped) As TWeaponsCfg
-        Dim word As Model
-        Dim p4 As GTA.Native.Pointer = New GTA.Native.Pointer(GetType(Model))
-        Call GTA.Native.Function.Call("GET_WEAPONTYPE_MODEL", p.Weapons.CurrentType, p4)
-        word = p4.Value
+        Dim weaponModel As Model
+        Dim ptrModel As GTA.Native.Pointer = New GTA.Native.Pointer(GetType(Model))
+        Call GTA.Native.Function.Call("GET_WEAPONTYPE_MODEL", p.Weapons.CurrentType, ptrModel)
+        weaponModel = ptrModel.Value
 
         For Each weapon As TWeaponsCfg In weaponsConfig
-            If (weapon.mModel.Hash = word.Hash) Then Return weapon
+            If (weapon.mModel.Hash = weaponModel.Hash) Then Return weapon
         Next
         Return Nothing
     End Function
@@ -84,7 +84,7 @@ Partial Public Class SomeNativeCalls
 
     Private Sub readXML(ByVal sFile As String)
         Dim objTemp As TWeaponsCfg = Nothing
-        Dim word As String = ""
+        Dim sModel As String = ""
         Dim timeBetweenShots As Double = -1
         Dim animGroup As String = ""
         Dim PTFXMuzzle As String = ""
@@ -109,7 +109,7 @@ Partial Public Class SomeNativeCalls
                                 xmlr.MoveToFirstAttribute()
                             End If
                         ElseIf xmlr.Name = "assets" Then
-                            If (xmlr.MoveToAttribute("model")) Then word = xmlr.Value
+                            If (xmlr.MoveToAttribute("model")) Then sModel = xmlr.Value
                         ElseIf xmlr.Name = "anim" Then
                             If (xmlr.MoveToAttribute("group")) Then animGroup = xmlr.Value
                         ElseIf xmlr.Name = "muzzle" Then
@@ -124,14 +124,14 @@ Partial Public Class SomeNativeCalls
                     ' between shots of zero or more. The values are then reset so they do not
                     ' carry into the next weapon.
                     If ((xmlr.NodeType = XmlNodeType.EndElement) AndAlso (xmlr.Name.ToLower = "weapon")) Then
-                        If ((word <> "") AndAlso (timeBetweenShots >= 0)) Then
-                            objTemp = New TWeaponsCfg(word, timeBetweenShots, animGroup)
+                        If ((sModel <> "") AndAlso (timeBetweenShots >= 0)) Then
+                            objTemp = New TWeaponsCfg(sModel, timeBetweenShots, animGroup)
                             objTemp.PTFXMuzzle = PTFXMuzzle
                             objTemp.PTFXShell = PTFXShell
                             objTemp.name = name
                             If (objTemp.bOk) Then weaponsConfig.Add(objTemp)
                         End If
-                        word = ""
+                        sModel = ""
                         timeBetweenShots = -1
                         animGroup = ""
                         PTFXMuzzle = ""
@@ -187,12 +187,12 @@ Partial Public Class SomeNativeCalls
     End Function
 
     Public Shared Function getCharPropIndex(ByVal p As Ped, ByVal component As Integer) As Integer
-        Dim p4 As GTA.Native.Pointer = New GTA.Native.Pointer(GetType(Integer))
-        GTA.Native.Function.Call("GET_CHAR_PROP_INDEX", p, component, p4)
+        Dim indexPointer As GTA.Native.Pointer = New GTA.Native.Pointer(GetType(Integer))
+        GTA.Native.Function.Call("GET_CHAR_PROP_INDEX", p, component, indexPointer)
         ' A negative index, meaning no prop, is reported as 0.
-        If (p4.Value < 0) Then p4.SetValue(0)
+        If (indexPointer.Value < 0) Then indexPointer.SetValue(0)
 
-        Return p4.Value
+        Return indexPointer.Value
     End Function
 
     Public Shared Function setCharPropIndex(ByVal p As Ped, ByVal component As Integer, ByVal index As Integer)
@@ -225,10 +225,7 @@ Partial Public Class SomeNativeCalls
     ''' so round 50 scans 150 units.
     ''' </summary>
     Public Shared Sub protectEntities(ByVal pos As GTA.Vector3, ByVal round As Double)
-        Dim curTime As DateTime = Now()
-        Dim difTime As TimeSpan = curTime.Subtract(timeReloadProtectedVehicles)
-
-        If (difTime.TotalMilliseconds > 1000) Then
+        If (Now.Subtract(timeReloadProtectedVehicles).TotalMilliseconds > 1000) Then
             timeReloadProtectedVehicles = Now()
             tmpCarsToProtect.Clear()
             tmpPedsToProtect.Clear()
@@ -307,10 +304,10 @@ Partial Public Class SomeNativeCalls
         If (extraID <= 0) Then Exit Sub
         ' Burst state of tyres 0, 1, 4 and 5 and the three health values are read before the
         ' toggle. They are written back after it so the vehicle keeps its damage state.
-        Dim b1 As Boolean = GTA.Native.Function.Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 0)
-        Dim b2 As Boolean = GTA.Native.Function.Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 1)
-        Dim b3 As Boolean = GTA.Native.Function.Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 4)
-        Dim b4 As Boolean = GTA.Native.Function.Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 5)
+        Dim tyre0Burst As Boolean = GTA.Native.Function.Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 0)
+        Dim tyre1Burst As Boolean = GTA.Native.Function.Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 1)
+        Dim tyre4Burst As Boolean = GTA.Native.Function.Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 4)
+        Dim tyre5Burst As Boolean = GTA.Native.Function.Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 5)
 
         Dim prevHealth As Double = v.Health
         Dim prevEngineHealth As Double = v.EngineHealth
@@ -321,10 +318,10 @@ Partial Public Class SomeNativeCalls
         v.EngineHealth = prevEngineHealth
         v.PetrolTankHealth = prevPetrolTankHealth
 
-        If (b1) Then GTA.Native.Function.Call("BURST_CAR_TYRE", v, 0)
-        If (b2) Then GTA.Native.Function.Call("BURST_CAR_TYRE", v, 1)
-        If (b3) Then GTA.Native.Function.Call("BURST_CAR_TYRE", v, 4)
-        If (b4) Then GTA.Native.Function.Call("BURST_CAR_TYRE", v, 5)
+        If (tyre0Burst) Then GTA.Native.Function.Call("BURST_CAR_TYRE", v, 0)
+        If (tyre1Burst) Then GTA.Native.Function.Call("BURST_CAR_TYRE", v, 1)
+        If (tyre4Burst) Then GTA.Native.Function.Call("BURST_CAR_TYRE", v, 4)
+        If (tyre5Burst) Then GTA.Native.Function.Call("BURST_CAR_TYRE", v, 5)
     End Sub
 
     Public Shared Function getCamSubMode() As Short
@@ -404,13 +401,13 @@ Partial Public Class SomeNativeCalls
             captureGraphics.CopyFromScreen(New Point(0, 0), New Point(0, 0), targetSize)
         End If
 
-        Dim jgpEncoder As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
+        Dim jpgEncoder As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
         Dim myEncoder As Imaging.Encoder = Imaging.Encoder.Quality
         Dim myEncoderParameters As New Imaging.EncoderParameters(1)
         ' Quality 100 is the highest JPEG quality the encoder accepts.
         Dim myEncoderParameter As New Imaging.EncoderParameter(myEncoder, 100L)
         myEncoderParameters.Param(0) = myEncoderParameter
-        captureImage.Save(path, jgpEncoder, myEncoderParameters)
+        captureImage.Save(path, jpgEncoder, myEncoderParameters)
         captureGraphics.Dispose()
         captureImage.Dispose()
 
