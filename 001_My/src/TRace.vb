@@ -416,8 +416,8 @@ Public Class TRace
                 ' Health values are raised to healthAmount, 15000 by default, after the reuse path
                 ' set them to 1000.
                 Car.Health = Config.healthAmount
-                Car.PetrolTankHealth = CType(Config.healthAmount, Single)
-                Car.EngineHealth = CType(Config.healthAmount, Single)
+                Car.PetrolTankHealth = Config.healthAmount
+                Car.EngineHealth = Config.healthAmount
             End If
 
             Return driver IsNot Nothing AndAlso Car IsNot Nothing
@@ -620,28 +620,28 @@ Public Class TRace
                 Dim iniF As New CustomIniFile(fi.FullName)
                 bCanAdd = True
                 ' A race whose name is already loaded is skipped, so the first file listed wins.
-                For Each rWaypont As TRaceData In races
-                    If rWaypont.name = iniF.ReadINI("name", "general", "") Then
+                For Each race As TRaceData In races
+                    If race.name = iniF.ReadINI("name", "general", "") Then
                         bCanAdd = False
                         Exit For
                     End If
                 Next
                 If bCanAdd Then
-                    Dim rWaypont As New TRaceData
-                    rWaypont.fileName = fi.FullName
-                    rWaypont.name = iniF.ReadINI("name", "general", "")
-                    rWaypont.num_players = CShort(iniF.settingsGetString("num_players", "general", "4", True))
-                    rWaypont.laps = CShort(iniF.settingsGetString("laps", "general", "1", True))
-                    rWaypont.trafficDensity = CDbl(iniF.settingsGetString("trafficDensity", "general", "1", True))
-                    rWaypont.wantedLevel = (iniF.settingsGetString("wantedLevel", "general", "1", True) = "1")
-                    rWaypont.gunsEnabled = Helper.StringToBoolean(iniF.settingsGetString("gunsEnabled", "general", "1", True), True)
+                    Dim race As New TRaceData
+                    race.fileName = fi.FullName
+                    race.name = iniF.ReadINI("name", "general", "")
+                    race.num_players = CShort(iniF.settingsGetString("num_players", "general", "4", True))
+                    race.laps = CShort(iniF.settingsGetString("laps", "general", "1", True))
+                    race.trafficDensity = CDbl(iniF.settingsGetString("trafficDensity", "general", "1", True))
+                    race.wantedLevel = (iniF.settingsGetString("wantedLevel", "general", "1", True) = "1")
+                    race.gunsEnabled = Helper.StringToBoolean(iniF.settingsGetString("gunsEnabled", "general", "1", True), True)
                     ' A forced direct route overrides the file. This is why setForceDirectRoute
                     ' reloads the races.
-                    rWaypont.directRoute = If(bForceDirectRoute OrElse Helper.StringToBoolean(iniF.settingsGetString("directRoute", "general", "0", True), False), True, False)
+                    race.directRoute = If(bForceDirectRoute OrElse Helper.StringToBoolean(iniF.settingsGetString("directRoute", "general", "0", True), False), True, False)
 
                     ' Laps below 1 become 1, and negative traffic density becomes 0.
-                    If rWaypont.laps < 1 Then rWaypont.laps = 1
-                    If rWaypont.trafficDensity < 0 Then rWaypont.trafficDensity = 0
+                    If race.laps < 1 Then race.laps = 1
+                    If race.trafficDensity < 0 Then race.trafficDensity = 0
                     Dim ap As Short = 1
 
                     Dim raceBlipP As Vector3
@@ -649,7 +649,7 @@ Public Class TRace
                     ' every point after it.
                     While iniF.ReadINI("point_" & ap, "race_points", "") <> ""
                         raceBlipP = SomeNativeCalls.StringToVector3(iniF.ReadINI("point_" & ap, "race_points", ""), Vector3.Zero)
-                        rWaypont.addRacePoint(New Vector3(raceBlipP.X, raceBlipP.Y, raceBlipP.Z))
+                        race.addRacePoint(New Vector3(raceBlipP.X, raceBlipP.Y, raceBlipP.Z))
                         ap += 1
                     End While
 
@@ -661,10 +661,10 @@ Public Class TRace
                         ' The _w key holds the ramp's Z rotation and the _p key its X rotation.
                         rampO.rotation.Z = CSng(iniF.ReadINI("point_" & ap & "_w", "ramp_points", "0"))
                         rampO.rotation.X = CSng(iniF.ReadINI("point_" & ap & "_p", "ramp_points", "0"))
-                        rWaypont.ramps.Add(rampO)
+                        race.ramps.Add(rampO)
                         ap += 1
                     End While
-                    races.Add(rWaypont)
+                    races.Add(race)
                 End If
             End If
         Next
@@ -1568,10 +1568,10 @@ Public Class TRace
     Private Sub clearRaceBlips()
         Try
             ' Walks the first/next blip enumeration and deletes each blip it returns.
-            Dim X As Blip = Native.Function.Call(Of Blip)("GET_FIRST_BLIP_INFO_ID", 0)
-            While Not X Is Nothing
-                X.Delete()
-                X = Native.Function.Call(Of Blip)("GET_NEXT_BLIP_INFO_ID", 0)
+            Dim blip As Blip = Native.Function.Call(Of Blip)("GET_FIRST_BLIP_INFO_ID", 0)
+            While Not blip Is Nothing
+                blip.Delete()
+                blip = Native.Function.Call(Of Blip)("GET_NEXT_BLIP_INFO_ID", 0)
             End While
         Catch ex As Exception
         End Try
