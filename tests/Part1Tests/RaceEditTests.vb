@@ -2,8 +2,8 @@ Imports System.IO
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Jobs 1 to 4 and 7 of DESIGN.md: the races menu, creating, editing and deleting a race, and
-''' TRace's calls for its caller, driven through part 1's Script with the stand-in's keys and world.
+''' The races menu, creating, editing and deleting a race, and TRace's calls for its caller,
+''' driven through part 1's Script with the stand-in's keys and world.
 ''' </summary>
 Public Class RaceEditTests
     Inherits RaceGame

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Windows.Forms
 
-''' <summary>Jobs 5 (test a race from the editor) and 6 (run a race), through the Script.</summary>
+''' <summary>Testing a race from the editor and running a race, through the Script.</summary>
 Public Class RaceRunTests
     Inherits RaceGame
 
