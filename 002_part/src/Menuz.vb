@@ -101,9 +101,9 @@ Public Class Menuz
         width_Coef = 0
         height_Coef = 0
 
-        Dim phoneState As GTA.Bone
-        Dim cell As New CustomIniFile("")
-        phoneState = CType(-1, GTA.Bone)
+        Dim phoneState As Integer
+        Dim loadCFG As New CustomIniFile("")
+        phoneState = -1
 
         ' fechar os phones scripts - mesmo no double click
         If phoneState <> 0 Then
@@ -117,18 +117,18 @@ Public Class Menuz
             Native.Function.Call("REQUEST_SCRIPT", "SPcellphone")
             Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneNetwork")
             Dim startTime As Date = Now()
-            Dim vehicleRetrieved As GTA.Bone = CType(0, GTA.Bone)
+            Dim loadState As Integer = 0
             Do While Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphone") = False OrElse Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneMain") = False OrElse Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneNetwork") = False
                 Game.WaitInCurrentScript(5)
                 If Now.Subtract(startTime).TotalMilliseconds > 500 Then
-                    vehicleRetrieved = CType(-1, GTA.Bone)
+                    loadState = -1
                     GoTo finaly
                 End If
             Loop
 finaly:
             ' The scripts are started only when all three finished loading inside the 500 ms
             ' window.
-            If vehicleRetrieved > -1 Then
+            If loadState > -1 Then
                 Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneMain", 16888)
                 Native.Function.Call("START_NEW_SCRIPT", "SPcellphone", 16888)
                 Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneNetwork", 16888)
@@ -179,16 +179,16 @@ finaly:
                 Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneNetwork")
 
                 Dim startTime As Date = Now()
-                Dim vehicleRetrieved As GTA.Bone = CType(0, GTA.Bone)
+                Dim loadState As Integer = 0
                 Do While Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphone") = False OrElse Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneMain") = False OrElse Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneNetwork") = False
                     Game.WaitInCurrentScript(5)
                     If Now.Subtract(startTime).TotalMilliseconds > 500 Then
-                        vehicleRetrieved = CType(-1, GTA.Bone)
+                        loadState = -1
                         GoTo finaly
                     End If
                 Loop
 finaly:
-                If vehicleRetrieved > -1 Then
+                If loadState > -1 Then
                     Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneMain", 16888)
                     Native.Function.Call("START_NEW_SCRIPT", "SPcellphone", 16888)
                     Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneNetwork", 16888)
@@ -203,16 +203,16 @@ finaly:
 
     Public Sub useBorderInsteadOfShadow(ByVal bUseBorder As Boolean)
         bUseBorderInsteadOfShadow = bUseBorder
-        fontAux = New GTA.Font(20, CType(2, GTA.FontScaling))
+        fontAux = New GTA.Font(20, GTA.FontScaling.ScreenUnits)
         ' The full-description font scales with height_Coef, for example 20 * 1.5 = 30, so it has
         ' to be rebuilt after startUp; fontAux stays at 20.
-        fontFullDescr = New GTA.Font(Math.Round(20 * height_Coef, 0), CType(2, GTA.FontScaling))
+        fontFullDescr = New GTA.Font(Math.Round(20 * height_Coef, 0), GTA.FontScaling.ScreenUnits)
         If bUseBorderInsteadOfShadow Then
-            fontAux.Effect = CType(2, GTA.FontEffect)
+            fontAux.Effect = GTA.FontEffect.Edge
             fontAux.EffectColor = textBorderColor
             fontAux.EffectSize = borderSize
 
-            fontFullDescr.Effect = CType(2, GTA.FontEffect)
+            fontFullDescr.Effect = GTA.FontEffect.Edge
             fontFullDescr.EffectColor = textBorderColor
             fontFullDescr.EffectSize = borderSize
         End If
@@ -630,7 +630,7 @@ finaly:
 
                 ' Row y equals lineHeight + spaceAfterTitle + lineHeight * position; with the
                 ' defaults the third item sits at 25 + 40 + 50 = 115.
-                descriptionPoint = CShort(CShort(lineHeight + spaceAfterTitle) + CInt(lineHeight * items.IndexOf(itemaux)))
+                descriptionPoint = (lineHeight + spaceAfterTitle) + lineHeight * items.IndexOf(itemaux)
 
 
                 drawTextAuxEffect(itemaux.description & itemaux.descriptionAdd, itemaux.descriptionAdd2, 20, descriptionPoint, index = items.IndexOf(itemaux), fontAux)
@@ -715,8 +715,8 @@ finaly:
     End Sub
     Private Shared bInitMouse As Boolean = False
     Private bMouseOver As Boolean = False
-    Private fontAux As New GTA.Font(22, CType(2, GTA.FontScaling))
-    Private fontFullDescr As New GTA.Font(22, CType(2, GTA.FontScaling))
+    Private fontAux As New GTA.Font(22, GTA.FontScaling.ScreenUnits)
+    Private fontFullDescr As New GTA.Font(22, GTA.FontScaling.ScreenUnits)
     Private cursorIcon As Integer = -1
     Private cursorLinkIcon As Integer = 0
     Private bFinishMouse As Boolean = False
@@ -741,12 +741,9 @@ finaly:
         ' This check runs before the bMenuON test, so the delayed phone restart also happens after
         ' Hide, while the menu is off.
         If bRestartPhoneScripts Then
-            Dim tmtg As Date = Now()
-            Dim finhaTimePhone As TimeSpan = tmtg.Subtract(timerRestartPhoneScripts)
-
             ' Runs once for each arming: the constructor and Hide set the flag and stamp the time,
             ' and the restart fires on the first tick at least 2000 ms later.
-            If finhaTimePhone.TotalMilliseconds > 2000 Then
+            If Now.Subtract(timerRestartPhoneScripts).TotalMilliseconds > 2000 Then
                 bRestartPhoneScripts = False
                 ' fechar os phones scripts - mesmo no double click
                 Native.Function.Call("TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME", "SPcellphoneMain")
@@ -758,20 +755,18 @@ finaly:
                 Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneNetwork")
 
                 Dim startTime As Date = Now()
-                Dim vehicleRetrieved As GTA.Bone = CType(0, GTA.Bone)
+                Dim loadState As Integer = 0
                 ' Polls every 5 ms and gives up after 500 ms; on timeout none of the three scripts
                 ' is started, so the phone stays down until the next arming.
                 Do While Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphone") = False OrElse Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneMain") = False OrElse Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneNetwork") = False
                     Game.WaitInCurrentScript(5)
-                    tmtg = Now()
-                    finhaTimePhone = tmtg.Subtract(startTime)
-                    If finhaTimePhone.TotalMilliseconds > 500 Then
-                        vehicleRetrieved = CType(-1, GTA.Bone)
+                    If Now.Subtract(startTime).TotalMilliseconds > 500 Then
+                        loadState = -1
                         GoTo finaly
                     End If
                 Loop
 finaly:
-                If vehicleRetrieved > -1 Then
+                If loadState > -1 Then
                     Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneMain", 16888)
                     Native.Function.Call("START_NEW_SCRIPT", "SPcellphone", 16888)
                     Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneNetwork", 16888)
