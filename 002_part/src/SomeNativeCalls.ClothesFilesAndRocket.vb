@@ -91,8 +91,7 @@ Partial Public Class SomeNativeCalls
     ''' clears the flags again.
     ''' </summary>
     Public Shared Sub protectEntities(ByVal pos As Vector3, ByVal round As Double)
-        Dim tmpNow As DateTime = Now
-        If tmpNow.Subtract(timeReloadProtectedVehicles).TotalMilliseconds > 1000 Then
+        If Now.Subtract(timeReloadProtectedVehicles).TotalMilliseconds > 1000 Then
             timeReloadProtectedVehicles = Now
 
             tmpCarsToProtect.Clear()
@@ -171,10 +170,10 @@ Partial Public Class SomeNativeCalls
     Public Shared Sub safeToggleExtraOff(ByVal v As Vehicle, ByVal extraID As Short, ByVal bOFF As Boolean)
         If extraID <= 0 Then Exit Sub
 
-        Dim exaFrontRight As Boolean = [Function].Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 0)
-        Dim exaFrontLeft As Boolean = [Function].Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 1)
-        Dim exaRearRight As Boolean = [Function].Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 4)
-        Dim exaRearLeft As Boolean = [Function].Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 5)
+        Dim tyre0Burst As Boolean = [Function].Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 0)
+        Dim tyre1Burst As Boolean = [Function].Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 1)
+        Dim tyre4Burst As Boolean = [Function].Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 4)
+        Dim tyre5Burst As Boolean = [Function].Call(Of Boolean)("IS_CAR_TYRE_BURST", v, 5)
 
         Dim tmpHealth As Double = v.Health
         Dim tmpEngine As Double = v.EngineHealth
@@ -183,16 +182,16 @@ Partial Public Class SomeNativeCalls
         v.Health = tmpHealth
         v.EngineHealth = tmpEngine
         v.PetrolTankHealth = tmpPetrolTank
-        If exaFrontRight Then
+        If tyre0Burst Then
             [Function].Call("BURST_CAR_TYRE", v, 0)
         End If
-        If exaFrontLeft Then
+        If tyre1Burst Then
             [Function].Call("BURST_CAR_TYRE", v, 1)
         End If
-        If exaRearRight Then
+        If tyre4Burst Then
             [Function].Call("BURST_CAR_TYRE", v, 4)
         End If
-        If exaRearLeft Then
+        If tyre5Burst Then
             [Function].Call("BURST_CAR_TYRE", v, 5)
         End If
 

@@ -148,19 +148,13 @@ Partial Public Class SomeNativeCalls
         Dim ptrModel As New Native.Pointer(GetType(Model))
         [Function].Call("GET_WEAPONTYPE_MODEL", p.Weapons.CurrentType, ptrModel)
         Dim weaponModel As Model = ptrModel.Value
-        Dim tmpWeaponsCfg As TWeaponsCfg
         For Each x As TWeaponsCfg In weaponsConfig
             If x.mModel.Hash = weaponModel.Hash Then
-                tmpWeaponsCfg = x
-                GoTo jumpToReturn
+                Return x
             End If
         Next
 
         Return Nothing
-
-jumpToReturn:
-
-        Return tmpWeaponsCfg
 
     End Function
 

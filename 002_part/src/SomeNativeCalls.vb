@@ -167,30 +167,30 @@ Partial Public Class SomeNativeCalls
                 Dim sFileIni As String = Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().GetName().Name)
                 sFileIni = sFileIni.Substring(0, sFileIni.Length - 4) & ".ini"
                 Dim dVolMulti As Double
-                Dim iniFilex As New CustomIniFile(".\Scripts\" & sFileIni)
+                Dim iniFile As New CustomIniFile(".\Scripts\" & sFileIni)
 
                 ' A default is written only when the key is missing or empty; a value already in
                 ' the file is kept.
-                If iniFilex.ReadINI("bUseNaudio2", "general", "") = "" Then
+                If iniFile.ReadINI("bUseNaudio2", "general", "") = "" Then
                     Dim osVersion As Version = Environment.OSVersion.Version
                     If osVersion.Major >= 6 AndAlso osVersion.Minor >= 1 Then
-                        iniFilex.WriteINI("bUseNaudio2", "general", "0")
+                        iniFile.WriteINI("bUseNaudio2", "general", "0")
                     Else
-                        iniFilex.WriteINI("bUseNaudio2", "general", "0")
+                        iniFile.WriteINI("bUseNaudio2", "general", "0")
                     End If
                 End If
 
                 ' Any value other than "1" selects the MCI path.
-                bUseNaudio2 = iniFilex.ReadINI("bUseNaudio2", "general", "1") = "1"
+                bUseNaudio2 = iniFile.ReadINI("bUseNaudio2", "general", "1") = "1"
 
-                If iniFilex.ReadINI("NAudioVolume", "general", "") = "" Then
-                    iniFilex.WriteINI("NAudioVolume", "general", "1.5")
+                If iniFile.ReadINI("NAudioVolume", "general", "") = "" Then
+                    iniFile.WriteINI("NAudioVolume", "general", "1.5")
                 End If
                 ' An unparsable volume falls back to 1.5 and the file is overwritten with 1.5, so
                 ' a bad edit does not survive the next load.
-                If Double.TryParse(iniFilex.ReadINI("NAudioVolume", "general", "1.5"), dVolMulti) = False Then
+                If Double.TryParse(iniFile.ReadINI("NAudioVolume", "general", "1.5"), dVolMulti) = False Then
                     dVolMulti = 1.5
-                    iniFilex.WriteINI("NAudioVolume", "general", "1.5")
+                    iniFile.WriteINI("NAudioVolume", "general", "1.5")
                 End If
 
                 If Not bUseNaudio2 Then
@@ -622,14 +622,12 @@ Partial Public Class SomeNativeCalls
                         'Rx
                         Return myXBoxControl.isButtonDown(myXBoxControl.BUTTON_TRIGGER_RIGHT, 0)
                     Else
-                        Dim tmpReturn As Integer = 0
                         ' In the non-standard scheme on foot, either the left bumper or B counts
                         ' as attack.
-                        If myXBoxControl.isButtonDown(myXBoxControl.BUTTON_BUMPER_LEFT, 0) OrElse myXBoxControl.isButtonDown(myXBoxControl.BUTTON_B, 0) Then tmpReturn = 1
-                        Return CBool(tmpReturn)
+                        Return myXBoxControl.isButtonDown(myXBoxControl.BUTTON_BUMPER_LEFT, 0) OrElse myXBoxControl.isButtonDown(myXBoxControl.BUTTON_B, 0)
                     End If
                 End If
-            ElseIf key = 1091 Then
+            ElseIf key = GameKey.MoveBackward Then
                 'BACKWARD
                 If playerInVehicle = True Then
                     'Rx
@@ -645,7 +643,7 @@ Partial Public Class SomeNativeCalls
                     ' here.
                     Return myXBoxControl.leftSitck.Y > 0
                 End If
-            ElseIf key = 1090 Then
+            ElseIf key = GameKey.MoveForward Then
                 'forward
                 If playerInVehicle = True Then
                     'Rx
@@ -659,12 +657,12 @@ Partial Public Class SomeNativeCalls
                     myXBoxControl.UpdateAnalogueSticksData(0)
                     Return myXBoxControl.leftSitck.Y < 0
                 End If
-            ElseIf key = 1092 Then
+            ElseIf key = GameKey.MoveLeft Then
                 'LEFT
                 myXBoxControl.UpdateAnalogueSticksData(0)
                 Return myXBoxControl.leftSitck.X < 0
 
-            ElseIf key = 1093 Then
+            ElseIf key = GameKey.MoveRight Then
                 'RIGHT
                 myXBoxControl.UpdateAnalogueSticksData(0)
                 Return myXBoxControl.leftSitck.X > 0
@@ -724,8 +722,8 @@ Partial Public Class SomeNativeCalls
 
         p.Weapons(gun).Ammo = ammo
 
-        If gunCurrent = 0 Then
-            ' When the current weapon is 0, it is first handed back through
+        If gunCurrent = Weapon.Unarmed Then
+            ' When the current weapon is Unarmed, it is first handed back through
             ' GIVE_DELAYED_WEAPON_TO_CHAR with 0 ammo and then selected.
             [Function].Call("GIVE_DELAYED_WEAPON_TO_CHAR", p, gunCurrent, 0, 1)   'delayed equip
             p.Weapons(gunCurrent).Select()
@@ -957,14 +955,14 @@ fim:
             End Try
         Next
 
-        Dim drVar As Integer
+        Dim damage As Integer
         For Each x As Ped In World.GetPeds(pos, radius)
             Try
                 If x Is Nothing OrElse protectedPeds.Contains(x) Then Continue For
 
                 dForce = radius - x.Position.DistanceTo(pos)
                 ' Integer conversion rounds dForce: 4.6 becomes 5.
-                drVar = dForce
+                damage = dForce
                 If Not x.isSittingInVehicle Then
                     dirForce = Vector3.Normalize(x.Position + Vector3.WorldUp - pos)
                     x.PreventRagdoll = False
@@ -978,9 +976,9 @@ fim:
                         x.ApplyForce(dirForce * dForce, dirForce * 0.5)
 
                     End If
-                    [Function].Call("DAMAGE_CHAR", x, drVar * 10, 2)
-                ElseIf drVar < x.Health Then
-                    [Function].Call("DAMAGE_CHAR", x, drVar, 2)
+                    [Function].Call("DAMAGE_CHAR", x, damage * 10, 2)
+                ElseIf damage < x.Health Then
+                    [Function].Call("DAMAGE_CHAR", x, damage, 2)
                 Else
                     x.Die()
                 End If
@@ -1496,19 +1494,19 @@ fim:
     Public Function isCoordVisible(ByVal WorldCoord As Vector3, Optional ByVal AreaSize As Double = 1, _
     Optional ByVal bSphereMode As Boolean = True) As Boolean
         Try
-            Dim temp3 As Boolean = False
+            Dim visible As Boolean = False
             If bSphereMode Then
-                temp3 = [Function].Call(Of Boolean)("CAM_IS_SPHERE_VISIBLE", Game.CurrentCamera, WorldCoord.X, WorldCoord.Y, WorldCoord.Z, AreaSize)
+                visible = [Function].Call(Of Boolean)("CAM_IS_SPHERE_VISIBLE", Game.CurrentCamera, WorldCoord.X, WorldCoord.Y, WorldCoord.Z, AreaSize)
             End If
             ' Fallback check: take the point along the view direction at the target's distance.
             ' The target counts as visible when it lies within 60 degrees of the view direction,
             ' because that is where the chord between the two points is shorter than the distance.
-            If Not temp3 Then
+            If Not visible Then
                 Dim distToTarget As Double = Game.CurrentCamera.Position.DistanceTo(WorldCoord)
-                Dim posPoinInView As Vector3 = Game.CurrentCamera.Position + (Game.CurrentCamera.Direction * distToTarget)
-                Return (posPoinInView.DistanceTo(WorldCoord) < distToTarget)
+                Dim posPointInView As Vector3 = Game.CurrentCamera.Position + (Game.CurrentCamera.Direction * distToTarget)
+                Return (posPointInView.DistanceTo(WorldCoord) < distToTarget)
             Else
-                Return temp3
+                Return visible
             End If
         Catch
             Return False

@@ -1,7 +1,7 @@
 ' Stand-in for the script hook's enumerations, with the members the parts name.
 Namespace GTA
     Public Enum GameKey
-        MoveForward = 1090 ' the game's numbers: part 2's isGameKeyDown compares them as 1090 to 1093
+        MoveForward = 1090 ' the game's numbers
         MoveBackward = 1091
         MoveLeft = 1092
         MoveRight = 1093
